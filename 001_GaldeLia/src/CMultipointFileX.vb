@@ -103,6 +103,13 @@ Public Class cMultipointFileX
         ' An input with no usable entry returns an empty string.
         Return sMPath.ToString()
     End Function
+
+    ''' <summary>
+    ''' The number of entries that ValidateMultipleFilePath keeps.
+    ''' </summary>
+    Public Shared Function fValidateMultipleFilePathCnt(ByVal sPath As String) As Integer
+        Return AccVb_SeparatedStringsCnt(ValidateMultipleFilePath(sPath))
+    End Function
 #End Region
 
 

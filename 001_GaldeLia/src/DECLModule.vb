@@ -16,4 +16,5 @@ Public Enum FileEventType As Integer
     Created = 0
     Changed = 1
     Deleted = 2
+    Error_BufferOverflow = 3
 End Enum

@@ -1,7 +1,7 @@
 Option Explicit On
 Imports System.Runtime.CompilerServices
 Imports System.Text
-Imports RalvibexVbLib
+Imports AccVbLib
 
 ''' <summary>
 ''' Keeps one logical file, optionally mirrored at several "|"-separated paths, in step with the
@@ -9,7 +9,7 @@ Imports RalvibexVbLib
 ''' changes.
 ''' </summary>
 Public Class cActiveFile
-  Inherits RalvibexVbLib.cRalvibexVbClass
+  Inherits AccVbLib.cAccVbClass
 
 
 #Region " Class members"
@@ -147,7 +147,7 @@ Public Class cActiveFile
 
       Call CreateMissingFileWatcherInstances()
 
-      TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.RalvibexVbLibFast, 0)
+      TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.AccVbLibFast, 0)
       ' The slow timer is subscribed under the value of cnstMaxWriteRetries. evTimer matches the
       ' same constant, so both must change together.
       TimerMgr.Subscribe(Me, cnstMaxWriteRetries, 0)
@@ -224,7 +224,7 @@ Public Class cActiveFile
       End If
     End Get
     Set(ByVal Value As Byte())
-      If Not RalvibexVb_AreAllElementsEqual(m_abyFileContent, Value) Then
+      If Not AccVb_AreAllElementsEqual(m_abyFileContent, Value) Then
         m_bFileContentChanged = True
         If Value Is Nothing Then
           ' Nothing becomes an empty array, because Nothing in m_abyNewContent means "nothing
@@ -315,9 +315,9 @@ Public Class cActiveFile
 
 
 #Region " Class event handler"
-  Private Sub cActiveFile_evTimer(ByVal eTimerType As RalvibexVbLib.frmTimerMgr.TIMER_TYPE, ByVal dblTimerValue As Double) Handles Me.evTimer
+  Private Sub cActiveFile_evTimer(ByVal eTimerType As AccVbLib.frmTimerMgr.TIMER_TYPE, ByVal dblTimerValue As Double) Handles Me.evTimer
     Select Case eTimerType
-      Case frmTimerMgr.TIMER_TYPE.RalvibexVbLibFast
+      Case frmTimerMgr.TIMER_TYPE.AccVbLibFast
         Call TimerHandlerFast()
       Case cnstMaxWriteRetries
         Call TimerHandlerSlow()
@@ -431,14 +431,14 @@ Public Class cActiveFile
 
         If bFileWasChanged Then
           m_bFileContentValid = True
-          If Not RalvibexVb_AreAllElementsEqual(m_abyFileContent, m_aabyContent(i)) Then
+          If Not AccVb_AreAllElementsEqual(m_abyFileContent, m_aabyContent(i)) Then
             m_abyFileContent = DirectCast(m_aabyContent(i).Clone, Byte())
             LogMsg(" NewFileContent read from '" + sFilePath + "' from " + DateAndTimeLib.DAT_DateTimeToDisplayFormat(dtLastWriteTime) + " by " + sUsrData, cLogMgr.eLogMsgType.FlowTracking)
             bChanged = True
             If m_bSyncFiles Then
               For k = 0 To m_iUbound
                 If k <> i AndAlso Not m_aabyContent(k) Is Nothing Then
-                  If Not RalvibexVb_AreAllElementsEqual(m_aabyContent(k), m_aabyContent(i)) Then
+                  If Not AccVb_AreAllElementsEqual(m_aabyContent(k), m_aabyContent(i)) Then
                     LogMsg(" Sync file '" + m_asPathes(k) + "' with new file content from '" + sFilePath + "'", cLogMgr.eLogMsgType.FlowTracking)
                     m_ai64LastWriteRequest(k) = Now.ToUniversalTime.Ticks
                     m_aabyContentToWrite(k) = DirectCast(aby.Clone, Byte())
@@ -450,7 +450,7 @@ Public Class cActiveFile
           End If
 
         ElseIf m_bSyncFiles Then
-          If Not RalvibexVb_AreAllElementsEqual(m_abyFileContent, m_aabyContent(i)) Then
+          If Not AccVb_AreAllElementsEqual(m_abyFileContent, m_aabyContent(i)) Then
             m_ai64LastWriteRequest(i) = Now.ToUniversalTime.Ticks
             m_aabyContentToWrite(i) = DirectCast(m_abyFileContent.Clone, Byte())
             Call m_oMpf.WriteFile(sFilePath, m_oEncryption.Encode(m_abyFileContent), Me.GetType.ToString + ".SyncFileContentFromCache")
@@ -618,12 +618,12 @@ Public Class cActiveFile
   End Sub
   Private Function GetArrayIndexFromFilePath(sFilePath As String, sEventName As String) As Integer
     If m_asPathes Is Nothing Then
-      RalvibexVb_AppError("ActiveFile", Me.InstanceName + ": m_asPathes was Nothing in " + sEventName + " event from file '" + sFilePath + "'")
+      AccVb_AppError("ActiveFile", Me.InstanceName + ": m_asPathes was Nothing in " + sEventName + " event from file '" + sFilePath + "'")
       Return -1
     End If
 
     If m_asPathes.Length = 0 Then
-      RalvibexVb_AppError("ActiveFile", Me.InstanceName + ": m_asPathes.Length was 0 in " + sEventName + " event from file '" + sFilePath + "'")
+      AccVb_AppError("ActiveFile", Me.InstanceName + ": m_asPathes.Length was 0 in " + sEventName + " event from file '" + sFilePath + "'")
       Return -1
     End If
 
@@ -635,7 +635,7 @@ Public Class cActiveFile
       For Each s In m_asPathes
         os.AppendLine(s)
       Next
-      RalvibexVb_AppError("ActiveFile", Me.InstanceName + ": Invalid index " + CStr(i) + " in " + sEventName + " event from file '" + sFilePath + "'" + vbLf + "Filepath not found in following pathes:" + vbLf + os.ToString)
+      AccVb_AppError("ActiveFile", Me.InstanceName + ": Invalid index " + CStr(i) + " in " + sEventName + " event from file '" + sFilePath + "'" + vbLf + "Filepath not found in following pathes:" + vbLf + os.ToString)
       Return -1
     Else
       Return i

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Runtime.InteropServices
 
-Imports RalvibexVbLib.RalvibexVbLib
+Imports AccVbLib.AccVbLib
 
 
 ''' <summary>
@@ -80,7 +80,7 @@ Public Class cActiveFileString
                    Optional sKey As String = Nothing,
                    Optional bForceEncryption As Boolean = False,
                    Optional bErrorIfDoesntExist As Boolean = False,
-                   Optional em As RalvibexVbLib.cEncryptOnDemand.eEncryptionMethod = RalvibexVbLib.cEncryptOnDemand.eEncryptionMethod.NONE)
+                   Optional em As AccVbLib.cEncryptOnDemand.eEncryptionMethod = AccVbLib.cEncryptOnDemand.eEncryptionMethod.NONE)
 
         MyBase.New(sFilePath,
                    sTemplateFile,
@@ -92,8 +92,8 @@ Public Class cActiveFileString
                    bErrorIfDoesntExist,
                    em)
 
-        ' If enc is Nothing, RalvibexVb_Encoding is used.
-        m_enc = RalvibexVb_Encoding
+        ' If enc is Nothing, AccVb_Encoding is used.
+        m_enc = AccVb_Encoding
 
         If enc IsNot Nothing Then m_enc = enc
 

@@ -20,7 +20,7 @@ Public Module GaldeLia
         End Get
     End Property
 
-    Friend f_oMultiLang As RalvibexVbLib.cMultiLang
+    Friend f_oMultiLang As AccVbLib.cMultiLang
 
     Private Class cGaldeLia
         Private Const MINVER_LANGUAGEFILE = "2.0.5.6"
@@ -29,7 +29,7 @@ Public Module GaldeLia
         End Sub
 
         Shared Sub New()
-            AddHandler RalvibexVbLib.RalvibexVbLib.evLanguage, AddressOf LanguageHandler
+            AddHandler AccVbLib.AccVbLib.evLanguage, AddressOf LanguageHandler
             ' The first load shows no error messages; reloads raised by evLanguage do.
             LanguageHandler(False)
         End Sub
@@ -42,7 +42,7 @@ Public Module GaldeLia
         End Sub
 
         Private Shared Sub LanguageHandler(ByVal bErrMsg As Boolean)
-            f_oMultiLang = New RalvibexVbLib.cMultiLang(RalvibexVbLib.RalvibexVbLib.RalvibexVb_BasePathLanguageFiles & "GaldeLia." & RalvibexVbLib.RalvibexVbLib.RalvibexVb_LanguageSpecifier.ToString & ".lang", MINVER_LANGUAGEFILE, bErrMsg)
+            f_oMultiLang = New AccVbLib.cMultiLang(AccVbLib.AccVbLib.AccVb_BasePathLanguageFiles & "GaldeLia." & AccVbLib.AccVbLib.AccVb_LanguageSpecifier.ToString & ".lang", MINVER_LANGUAGEFILE, bErrMsg)
         End Sub
     End Class
 

@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On
-Imports RalvibexVbLib
+Imports AccVbLib
 Imports Melnorel
 
 ''' <summary>
@@ -10,7 +10,7 @@ Imports Melnorel
 ''' </summary>
 <Obsolete("use cMultipointFileX or cActiveFile instead")>
 Public Class cMultipointFileSync
-    Inherits cRalvibexVbClass
+    Inherits cAccVbClass
     Private WithEvents m_oMpfo As New MultipointFile
 
     Private m_sEventDescription As String = ""
@@ -47,14 +47,14 @@ Public Class cMultipointFileSync
 
         ' Commands are only sent while the application is running. During start or shutdown the
         ' call returns SMA_APPNOTRUNNING at once.
-        If RalvibexVb_AppStatus = APPSTATUS.ACV_APPRUN Then
+        If AccVb_AppStatus = APPSTATUS.ACV_APPRUN Then
             ' DoEvents in the wait loop can run other handlers that call Store, Load or Delete
             ' again. This flag makes those calls return SMA_BUSY instead of replacing the command
             ' id and counter of the pending call.
             If m_bBusy Then
                 Store = SMA_RETURNCODE.SMA_BUSY
                 If bErrMsg Then
-                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(37, "MPFO wird bereits benutzt"), , , sFileName)
+                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(37, "MPFO wird bereits benutzt"), , , sFileName)
                 End If
             Else
                 m_bBusy = True
@@ -63,7 +63,7 @@ Public Class cMultipointFileSync
                 m_i64CmdId += 1
                 sCmd = "cmd=wri;fil=" & sFileName & ";uda=" & CStr(m_i64CmdId) & "*"
                 ' Sets how many replies must arrive, one per separated name in sFileName.
-                m_i32TaskCtr = RalvibexVb_SeparatedStringsCnt(sFileName)
+                m_i32TaskCtr = AccVb_SeparatedStringsCnt(sFileName)
                 ' Cleared before sending, so a stale flag from the last call cannot end the wait
                 ' early.
                 m_bReady = False
@@ -76,25 +76,25 @@ Public Class cMultipointFileSync
                         Win32.Sleep(0)
                         System.Windows.Forms.Application.DoEvents()
                     Loop Until m_bReady
-                    sError = RalvibexVb_GetParam(m_sEventDescription, "eno", ";", "=")
+                    sError = AccVb_GetParam(m_sEventDescription, "eno", ";", "=")
                     If Len(sError) Then
                         ' eno 3 maps to SMA_NOACCESS, 5 to SMA_WRITEPROTECT, and any other value
                         ' to SMA_FAILED with the err text. An absent eno means success.
-                        Select Case RalvibexVb_String2Int32(sError)
+                        Select Case AccVb_String2Int32(sError)
                             Case 3
                                 Store = SMA_RETURNCODE.SMA_NOACCESS
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(38, "Auf den Pfad") & " " & RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(39, "kann nicht zugegriffen werden"), f_oMultiLang.GetText(40, "Bitte prüfen Sie diesen Pfad und wiederholen Sie dann die Aktion"))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(38, "Auf den Pfad") & " " & AccVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(39, "kann nicht zugegriffen werden"), f_oMultiLang.GetText(40, "Bitte prüfen Sie diesen Pfad und wiederholen Sie dann die Aktion"))
                                 End If
                             Case 5
                                 Store = SMA_RETURNCODE.SMA_WRITEPROTECT
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(41, "Die Datei") & " " & RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(42, "ist schreibgeschützt"), f_oMultiLang.GetText(43, "Bitte entfernen Sie den Schreibschutz und wiederholen Sie dann die Aktion"))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(41, "Die Datei") & " " & AccVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(42, "ist schreibgeschützt"), f_oMultiLang.GetText(43, "Bitte entfernen Sie den Schreibschutz und wiederholen Sie dann die Aktion"))
                                 End If
                             Case Else
                                 Store = SMA_RETURNCODE.SMA_FAILED
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(44, "Fehler Nr.") & " " & sError & ": " & RalvibexVb_GetParam(m_sEventDescription, "err", ";", "="), , , RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "="))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(44, "Fehler Nr.") & " " & sError & ": " & AccVb_GetParam(m_sEventDescription, "err", ";", "="), , , AccVb_GetParam(m_sEventDescription, "fil", ";", "="))
                                 End If
                         End Select
                     Else
@@ -103,7 +103,7 @@ Public Class cMultipointFileSync
                 Else
                     Store = SMA_RETURNCODE.SMA_CMDERR
                     If bErrMsg Then
-                        RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(45, "Kommando wurde von MPFO nicht akzeptiert"), , , sCmd)
+                        AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(45, "Kommando wurde von MPFO nicht akzeptiert"), , , sCmd)
                     End If
                 End If
                 ' Released on every path once the command was sent or refused, so the next call
@@ -113,7 +113,7 @@ Public Class cMultipointFileSync
         Else
             Store = SMA_RETURNCODE.SMA_APPNOTRUNNING
             If bErrMsg Then
-                RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(46, "Anwendung wird gerade gestartet oder beendet," & vbCr & "Multiple Dateizugriffe sind daher zur Zeit nicht möglich."), , , sCmd)
+                AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(36, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(46, "Anwendung wird gerade gestartet oder beendet," & vbCr & "Multiple Dateizugriffe sind daher zur Zeit nicht möglich."), , , sCmd)
             End If
         End If
     End Function
@@ -125,11 +125,11 @@ Public Class cMultipointFileSync
         Dim sCmd As String = ""
         Dim sError As String = ""
         Dim sHmem As String = ""
-        If RalvibexVb_AppStatus = APPSTATUS.ACV_APPRUN Then
+        If AccVb_AppStatus = APPSTATUS.ACV_APPRUN Then
             If m_bBusy Then
                 Load = SMA_RETURNCODE.SMA_BUSY
                 If bErrMsg Then
-                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(37, "MPFO wird bereits benutzt"), , , sFileName)
+                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(37, "MPFO wird bereits benutzt"), , , sFileName)
                 End If
             Else
                 m_bBusy = True
@@ -138,7 +138,7 @@ Public Class cMultipointFileSync
                 Dim i32DatenSize As Long
                 Dim dPtr As IntPtr
                 sCmd = "cmd=rea;fil=" & sFileName & ";uda=" & CStr(m_i64CmdId) & "*"
-                m_i32TaskCtr = RalvibexVb_SeparatedStringsCnt(sFileName)
+                m_i32TaskCtr = AccVb_SeparatedStringsCnt(sFileName)
                 m_bReady = False
                 ' A read sends no data; the content comes back through the reply's memory handle.
                 If CInt(m_oMpfo.SendCommand(sCmd, Nothing)) = 1 Then
@@ -146,27 +146,27 @@ Public Class cMultipointFileSync
                         Win32.Sleep(0)
                         System.Windows.Forms.Application.DoEvents()
                     Loop Until m_bReady
-                    sError = RalvibexVb_GetParam(m_sEventDescription, "eno", ";", "=")
+                    sError = AccVb_GetParam(m_sEventDescription, "eno", ";", "=")
                     If Len(sError) Then
                         ' Unlike Store and Delete, eno 5 is not mapped here and falls to
                         ' SMA_FAILED.
-                        Select Case RalvibexVb_String2Int32(sError)
+                        Select Case AccVb_String2Int32(sError)
                             Case 3
                                 Load = SMA_RETURNCODE.SMA_NOACCESS
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(38, "Auf den Pfad") & " " & RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(39, "kann nicht zugegriffen werden"), f_oMultiLang.GetText(40, "Bitte prüfen Sie diesen Pfad und wiederholen Sie dann die Aktion"))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(38, "Auf den Pfad") & " " & AccVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(39, "kann nicht zugegriffen werden"), f_oMultiLang.GetText(40, "Bitte prüfen Sie diesen Pfad und wiederholen Sie dann die Aktion"))
                                 End If
                             Case Else
                                 Load = SMA_RETURNCODE.SMA_FAILED
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(44, "Fehler Nr.") & " " & sError & ": " & RalvibexVb_GetParam(m_sEventDescription, "err", ";", "="), , , RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "="))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(44, "Fehler Nr.") & " " & sError & ": " & AccVb_GetParam(m_sEventDescription, "err", ";", "="), , , AccVb_GetParam(m_sEventDescription, "fil", ";", "="))
                                 End If
                         End Select
                     Else
-                        sHmem = RalvibexVb_GetParam(m_sEventDescription, "dhm", ";", "=")
+                        sHmem = AccVb_GetParam(m_sEventDescription, "dhm", ";", "=")
                         If Len(sHmem) Then
-                            dHmem = RalvibexVb_String2Int64(sHmem)
-                            i32DatenSize = RalvibexVb_String2Int32(RalvibexVb_GetParam(m_sEventDescription, "dsz", ";", "="))
+                            dHmem = AccVb_String2Int64(sHmem)
+                            i32DatenSize = AccVb_String2Int32(AccVb_GetParam(m_sEventDescription, "dsz", ";", "="))
                             ' The reply hands over a global memory handle (dhm) and a data size
                             ' (dsz). This method unlocks and frees the handle itself, even when
                             ' locking fails.
@@ -180,7 +180,7 @@ Public Class cMultipointFileSync
                             Else
                                 Load = SMA_RETURNCODE.SMA_NOVALIDPOINTER
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(48, "Zum Speicher-Handle konnte kein Zeiger ermittelt werden"), , , sCmd)
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(48, "Zum Speicher-Handle konnte kein Zeiger ermittelt werden"), , , sCmd)
                                 End If
                             End If
                             Win32.GlobalUnlock(dHmem)
@@ -188,14 +188,14 @@ Public Class cMultipointFileSync
                         Else
                             Load = SMA_RETURNCODE.SMA_NOVALIDHANDLE
                             If bErrMsg Then
-                                RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(49, "MPF lieferte kein gültiges Speicher-Handle"), , , sCmd)
+                                AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(49, "MPF lieferte kein gültiges Speicher-Handle"), , , sCmd)
                             End If
                         End If
                     End If
                 Else
                     Load = SMA_RETURNCODE.SMA_CMDERR
                     If bErrMsg Then
-                        RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(45, "Kommando wurde von MPFO nicht akzeptiert"), , , sCmd)
+                        AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(45, "Kommando wurde von MPFO nicht akzeptiert"), , , sCmd)
                     End If
                 End If
                 m_bBusy = False
@@ -203,7 +203,7 @@ Public Class cMultipointFileSync
         Else
             Load = SMA_RETURNCODE.SMA_APPNOTRUNNING
             If bErrMsg Then
-                RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(46, "Anwendung wird gerade gestartet oder beendet," & vbCr & "Multiple Dateizugriffe sind daher zur Zeit nicht möglich.)"), , , sCmd)
+                AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(47, "Multipler Dateizugriff: Laden"), f_oMultiLang.GetText(46, "Anwendung wird gerade gestartet oder beendet," & vbCr & "Multiple Dateizugriffe sind daher zur Zeit nicht möglich.)"), , , sCmd)
             End If
         End If
     End Function
@@ -212,17 +212,17 @@ Public Class cMultipointFileSync
     Public Function Delete(ByVal sFileName As String, Optional ByVal bErrMsg As Boolean = False) As SMA_RETURNCODE
         Dim sCmd As String = ""
         Dim sError As String = ""
-        If RalvibexVb_AppStatus = APPSTATUS.ACV_APPRUN Then
+        If AccVb_AppStatus = APPSTATUS.ACV_APPRUN Then
             If m_bBusy Then
                 Delete = SMA_RETURNCODE.SMA_BUSY
                 If bErrMsg Then
-                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(37, "MPFO wird bereits benutzt"), , , sFileName)
+                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(37, "MPFO wird bereits benutzt"), , , sFileName)
                 End If
             Else
                 m_bBusy = True
                 m_i64CmdId += 1
                 sCmd = "cmd=del;fil=" & sFileName & ";uda=" & CStr(m_i64CmdId) & "*"
-                m_i32TaskCtr = RalvibexVb_SeparatedStringsCnt(sFileName)
+                m_i32TaskCtr = AccVb_SeparatedStringsCnt(sFileName)
                 m_bReady = False
                 ' A delete sends no data, hence the zero pointer and length.
                 If CInt(m_oMpfo.SendCommand(sCmd, IntPtr.Zero, 0)) = 1 Then
@@ -230,23 +230,23 @@ Public Class cMultipointFileSync
                         Win32.Sleep(0)
                         System.Windows.Forms.Application.DoEvents()
                     Loop Until m_bReady
-                    sError = RalvibexVb_GetParam(m_sEventDescription, "eno", ";", "=")
+                    sError = AccVb_GetParam(m_sEventDescription, "eno", ";", "=")
                     If Len(sError) Then
-                        Select Case RalvibexVb_String2Int32(sError)
+                        Select Case AccVb_String2Int32(sError)
                             Case 3
                                 Delete = SMA_RETURNCODE.SMA_NOACCESS
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(38, "Auf den Pfad") & " " & RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(39, "kann nicht zugegriffen werden"), f_oMultiLang.GetText(40, "Bitte prüfen Sie diesen Pfad und wiederholen Sie dann die Aktion"))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(38, "Auf den Pfad") & " " & AccVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(39, "kann nicht zugegriffen werden"), f_oMultiLang.GetText(40, "Bitte prüfen Sie diesen Pfad und wiederholen Sie dann die Aktion"))
                                 End If
                             Case 5
                                 Delete = SMA_RETURNCODE.SMA_WRITEPROTECT
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(41, "Die Datei") & " " & RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(42, "ist schreibgeschützt"), f_oMultiLang.GetText(43, "Bitte entfernen Sie den Schreibschutz und wiederholen Sie dann die Aktion"))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(41, "Die Datei") & " " & AccVb_GetParam(m_sEventDescription, "fil", ";", "=") & " " & f_oMultiLang.GetText(42, "ist schreibgeschützt"), f_oMultiLang.GetText(43, "Bitte entfernen Sie den Schreibschutz und wiederholen Sie dann die Aktion"))
                                 End If
                             Case Else
                                 Delete = SMA_RETURNCODE.SMA_FAILED
                                 If bErrMsg Then
-                                    RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(44, "Fehler Nr.") & " " & sError & ": " & RalvibexVb_GetParam(m_sEventDescription, "err", ";", "="), , , RalvibexVb_GetParam(m_sEventDescription, "fil", ";", "="))
+                                    AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(44, "Fehler Nr.") & " " & sError & ": " & AccVb_GetParam(m_sEventDescription, "err", ";", "="), , , AccVb_GetParam(m_sEventDescription, "fil", ";", "="))
                                 End If
                         End Select
                     Else
@@ -255,7 +255,7 @@ Public Class cMultipointFileSync
                 Else
                     Delete = SMA_RETURNCODE.SMA_CMDERR
                     If bErrMsg Then
-                        RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(45, "Kommando wurde von MPFO nicht akzeptiert"), , , sCmd)
+                        AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Löschen"), f_oMultiLang.GetText(45, "Kommando wurde von MPFO nicht akzeptiert"), , , sCmd)
                     End If
                 End If
                 m_bBusy = False
@@ -263,7 +263,7 @@ Public Class cMultipointFileSync
         Else
             Delete = SMA_RETURNCODE.SMA_APPNOTRUNNING
             If bErrMsg Then
-                RalvibexVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(46, "Anwendung wird gerade gestartet oder beendet," & vbCr & "Multiple Dateizugriffe sind daher zur Zeit nicht möglich."), , , sCmd)
+                AccVb_Msg(Me, MSGLEVEL.DEBUG_MSG, f_oMultiLang.GetText(50, "Multipler Dateizugriff: Speichern"), f_oMultiLang.GetText(46, "Anwendung wird gerade gestartet oder beendet," & vbCr & "Multiple Dateizugriffe sind daher zur Zeit nicht möglich."), , , sCmd)
             End If
         End If
     End Function

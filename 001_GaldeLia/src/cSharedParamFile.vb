@@ -1,10 +1,10 @@
 Option Strict Off
 Option Explicit On
 
-Imports RalvibexVbLib
+Imports AccVbLib
 
 Public Class cSharedParamFile
-    Inherits cRalvibexVbClass
+    Inherits cAccVbClass
 
     'Item 1085 Implement hearing of another instance of non-volatile params
     Private WithEvents m_oCurParams As New cStringDic
@@ -169,10 +169,10 @@ Public Class cSharedParamFile
         cObjectMgr.DisposeObj(oNew)
     End Sub
     Private Sub m_afs_evReadError(sender As cActiveFile, iErr As Integer, sErr As String) Handles m_afs.evReadError
-        RalvibexVb_Msg(Me, RalvibexVb_ERROR, Me.GetType.ToString & ".Read", f_oMultiLang.GetText(54, "Fehler %0: %1", {iErr, sErr}), , , , "SharedParamFileAccessFailed", MSG_ACCEPTSTAT.msgAbort)
+        AccVb_Msg(Me, AccVb_ERROR, Me.GetType.ToString & ".Read", f_oMultiLang.GetText(54, "Fehler %0: %1", {iErr, sErr}), , , , "SharedParamFileAccessFailed", MSG_ACCEPTSTAT.msgAbort)
     End Sub
     Private Sub m_afs_evWriteError(sender As cActiveFile, iErr As Integer, sErr As String) Handles m_afs.evWriteError
-        RalvibexVb_Msg(Me, RalvibexVb_ERROR, Me.GetType.ToString & ".Write", f_oMultiLang.GetText(54, "Fehler %0: %1", {iErr, sErr}), , , , "SharedParamFileAccessFailed", MSG_ACCEPTSTAT.msgAbort)
+        AccVb_Msg(Me, AccVb_ERROR, Me.GetType.ToString & ".Write", f_oMultiLang.GetText(54, "Fehler %0: %1", {iErr, sErr}), , , , "SharedParamFileAccessFailed", MSG_ACCEPTSTAT.msgAbort)
     End Sub
     Private Sub m_oCurParams_evChanged(sender As Object) Handles m_oCurParams.evChanged
         If m_bDisposePending Then Exit Sub

@@ -1,7 +1,7 @@
-Imports MideViaLib
+Imports AccVbLib
 
 Friend Class ctlDirWatch
-	Inherits MideViaLib.MideViaUserControl
+	Inherits AccVbLib.AccVbUserControl
 
     Friend Sub New()
         ' Required For Windows Form Designer support
@@ -17,7 +17,7 @@ Friend Class ctlDirWatch
     Private m_bDisableThresholdChanges As Boolean
 
     Private Sub Me_evDispose(ByVal bDisposing As Boolean) Handles Me.evDispose
-        MideViaLib.cObjectMgr.DisposeObj(m_oMpfa)
+        AccVbLib.cObjectMgr.DisposeObj(m_oMpfa)
     End Sub
 
     Friend Event evValueChanged(ByVal lIdx As Integer, ByVal sValue As String)
@@ -28,7 +28,7 @@ Friend Class ctlDirWatch
         Static bInit As Boolean = False
 
         If bInit = True Then
-            MideViaLib.MideViaLib.MideVia_AppError(Me.GetType.Name, "Multiple call of Sub 'Init' is not allowed!")
+            AccVbLib.AccVbLib.AccVb_AppError(Me.GetType.Name, "Multiple call of Sub 'Init' is not allowed!")
             Exit Sub
         Else
             bInit = True
@@ -43,11 +43,11 @@ Friend Class ctlDirWatch
         ' The flag keeps this initial assignment from raising evValueChanged. Only user edits and
         ' drags on the bar reach the owner.
         m_bDisableThresholdChanges = True
-        Me.tbThreshold.Text = CStr(Math.Round(CDbl(MideViaLib.MideViaLib.MideVia_String2Single(sThreshold)), 3))
+        Me.tbThreshold.Text = CStr(Math.Round(CDbl(AccVbLib.AccVbLib.AccVb_String2Single(sThreshold)), 3))
         m_sPathId = sPathId
         m_bDisableThresholdChanges = False
 
-        MideViaLib.MideViaLib.TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TMR_TYPE_30_SECS, frmTimerMgr.eTimerEventsDependingOnAppStatus.tmrEvDependingOnAppStatus_ProcessRunning)
+        AccVbLib.AccVbLib.TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TMR_TYPE_30_SECS, frmTimerMgr.eTimerEventsDependingOnAppStatus.tmrEvDependingOnAppStatus_ProcessRunning)
 
         ' Len used as a condition: any non-empty path counts as true. With an empty path no query
         ' is ever sent.
@@ -116,11 +116,11 @@ Friend Class ctlDirWatch
 
                 ' Both values are in GB. The bar turns red and an error is raised once when free
                 ' space drops below the threshold.
-                If MideVia_String2Double(Me.tbFreeMem.Text) < MideVia_String2Double(Me.tbThreshold.Text) Then
+                If AccVb_String2Double(Me.tbFreeMem.Text) < AccVb_String2Double(Me.tbThreshold.Text) Then
                     Me.pb.BackColor = System.Drawing.Color.Red
                     If lLastState <> 1 Then
                         lLastState = 1
-                        MideVia_Msg(Me, MSGLEVEL.MSGLEVEL_1_ERROR, _
+                        AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_1_ERROR, _
                             f_oMultiLang.GetText(3, "Dateipfadüberwachung, konfiguriert in der Datei '%0'", DynDir.PathCfgFilePath), _
                             f_oMultiLang.GetText(4, "Unter '%0'\nsind nur noch %1 GByte frei.", Me.tbPath.Text, Me.tbFreeMem.Text), _
                             f_oMultiLang.GetText(7, "Bitte räumen Sie den Datenträger auf, damit wieder genügend Kapazität verfügbar ist"), _
@@ -130,7 +130,7 @@ Friend Class ctlDirWatch
                     Me.pb.BackColor = System.Drawing.Color.Yellow
                     If lLastState <> 0 Then
                         lLastState = 0
-                        MideVia_Msg(Me, MSGLEVEL.MSGLEVEL_3_FULL, _
+                        AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_3_FULL, _
                             f_oMultiLang.GetText(3, "Dateipfadüberwachung, konfiguriert in der Datei '%0'", DynDir.PathCfgFilePath), _
                             f_oMultiLang.GetText(6, "Die gemeldete Störung bei dem Dateipfad '%0' besteht nicht mehr", Me.tbPath.Text), _
                             , , , "DirWatch" & Me.tbPath.Text, MSG_ACCEPTSTAT.ACCEPTSTAT_AUTO)
@@ -149,7 +149,7 @@ Friend Class ctlDirWatch
                 Me.pb.BackColor = System.Drawing.Color.Red
                 If lLastState <> 2 Then
                     lLastState = 2
-                    MideVia_Msg(Me, MSGLEVEL.MSGLEVEL_1_ERROR, _
+                    AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_1_ERROR, _
                         f_oMultiLang.GetText(3, "Dateipfadüberwachung, konfiguriert in der Datei '%0'", DynDir.PathCfgFilePath), _
                         f_oMultiLang.GetText(8, "Der Dateipfad '%0'\n ist zur Zeit nicht erreichbar.", Me.tbPath.Text), _
                         f_oMultiLang.GetText(10, "Bitte benachrichtigen Sie ihren Systembetreuer, damit die Störung behoben wird"), _
@@ -181,7 +181,7 @@ Friend Class ctlDirWatch
         End If
 
         tmpKeyAscii = e.KeyChar
-        MideViaLib.MideViaLib.MideVia_CheckKeyboardInput(tmpKeyAscii, sComboFilter)
+        AccVbLib.AccVbLib.AccVb_CheckKeyboardInput(tmpKeyAscii, sComboFilter)
         e.KeyChar = tmpKeyAscii
         ' A key returned as Chr(0) is swallowed by marking it handled.
         If e.KeyChar = Chr(0) Then
@@ -201,7 +201,7 @@ Friend Class ctlDirWatch
         sTitle = f_oMultiLang.GetText(9, "Hinweise zur Konfiguration des Dateipfades %0", Me.tbPath.Text)
         sText = f_oMultiLang.GetText(14, "Wenn Sie den hier angezeigten Pfad verstellen wollen, dann tragen Sie den neuen Pfad bitte in der Datei '%0' hinter '%1=' ein und starten Sie diese Anwendung erneut.", DynDir.PathCfgFilePath, m_sPathId)
 
-        If MideViaLib.MideViaLib.MideVia_SilentMode = False Then
+        If AccVbLib.AccVbLib.AccVb_SilentMode = False Then
             Select Case m_dcm
                 Case DIR_CHANGE_MODE.DCM_SYSTEM
                     MsgBox(f_oMultiLang.GetText(11, "Hinweis:\r\rDiesen Pfad können Sie nur über die Windows-Installation verändern."), , sTitle)
@@ -229,12 +229,12 @@ Friend Class ctlDirWatch
 
         If eventArgs.Button = Windows.Forms.MouseButtons.Left Then
 
-            fCapacity = MideVia_String2Double(Me.tbCapacity.Text)
+            fCapacity = AccVb_String2Double(Me.tbCapacity.Text)
             ' The left edge maps to the full capacity and the right edge to 0, clamped to 0..1.
             ' For example, with width 176, X 44 and capacity 500: (1 - 0.25) * 500 = 375 GB.
             ' Setting the text raises evValueChanged.
-            sThreshold = CStr(MideVia_Range(1 - eventArgs.X / Me.pb.ClientRectangle.Width, 0, 1) * fCapacity)
-            MideVia_RoundToXDecimalPlaces(sThreshold, 3)
+            sThreshold = CStr(AccVb_Range(1 - eventArgs.X / Me.pb.ClientRectangle.Width, 0, 1) * fCapacity)
+            AccVb_RoundToXDecimalPlaces(sThreshold, 3)
             Me.tbThreshold.Text = sThreshold
             Me.pb.Invalidate()
 
@@ -253,9 +253,9 @@ Friend Class ctlDirWatch
 
             e.Graphics.Clear(Me.pb.BackColor)
 
-            fCapacity = MideVia_String2Double(Me.tbCapacity.Text)
-            fFree = MideVia_String2Double(Me.tbFreeMem.Text)
-            fThreshold = MideVia_String2Double(Me.tbThreshold.Text)
+            fCapacity = AccVb_String2Double(Me.tbCapacity.Text)
+            fFree = AccVb_String2Double(Me.tbFreeMem.Text)
+            fThreshold = AccVb_String2Double(Me.tbThreshold.Text)
             ' Guards the division. Until a capacity has been read, only the background colour is
             ' drawn.
             If fCapacity > 0 Then
@@ -282,7 +282,7 @@ Friend Class ctlDirWatch
             End If
 
         Catch ex As Exception
-            MideViaLib.MideViaLib.LogMgr.LogMsg(Me, "Exception in ctlDirWatch.pb_Paint(): " & ex.ToString, 3)
+            AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "Exception in ctlDirWatch.pb_Paint(): " & ex.ToString, 3)
 
         End Try
 

@@ -1,4 +1,4 @@
-Imports RalvibexVbLib.RalvibexVbLib
+Imports AccVbLib.AccVbLib
 
 
 Partial Public Class frmActiveFileMgr
@@ -7,8 +7,8 @@ Partial Public Class frmActiveFileMgr
         InitializeComponent()
 
         ' Da nicht mehr alle Forms abgeräumt werden, muss man als Minimalmass unbedingt
-        ' ( RalvibexVb_TerminateOk() ) rechtzeitig aufrufen, ansonsten geschieht Forced Exit!
-        AddHandler RalvibexVbLib.evPrepareTerminate, AddressOf PrepareTerminateHandler
+        ' ( AccVb_TerminateOk() ) rechtzeitig aufrufen, ansonsten geschieht Forced Exit!
+        AddHandler AccVbLib.evPrepareTerminate, AddressOf PrepareTerminateHandler
 
     End Sub
 
@@ -19,7 +19,7 @@ Partial Public Class frmActiveFileMgr
     Private m_i64TcDisplayFrm As Long = 0
 
     Private Sub frmActiveFileMgr_Load(sender As Object, e As System.EventArgs) Handles Me.Load
-        Me.Text = " " & RalvibexVb_AppFamily & " " & RalvibexVb_AppComponent & " - ActiveFileManager"
+        Me.Text = " " & AccVb_AppFamily & " " & AccVb_AppComponent & " - ActiveFileManager"
     End Sub
 
 
@@ -30,13 +30,13 @@ Partial Public Class frmActiveFileMgr
 
     Private Sub PrepareTerminateHandler(looTerminators As List(Of Object), sCause As String)
 
-        ' Registering here means RalvibexVb_TerminateOk(Me) must be called later. Timer1_Tick does
+        ' Registering here means AccVb_TerminateOk(Me) must be called later. Timer1_Tick does
         ' this once the list is empty.
         looTerminators.Add(Me)
 
         ' One tick is 100 ns, so the seconds are multiplied by 10,000,000. The default "30" gives
         ' 300,000,000 ticks.
-        m_i64TcDisplayFrm = Now.Ticks + RalvibexVb_String2Int64(RalvibexVb_CmdLineArgs.GetValue("DisplayFileMgrSec", "30")) * 10000000L
+        m_i64TcDisplayFrm = Now.Ticks + AccVb_String2Int64(AccVb_CmdLineArgs.GetValue("DisplayFileMgrSec", "30")) * 10000000L
 
         ' Polls every 100 ms during shutdown. The countdown below relies on this interval.
         Timer1.Interval = 100
@@ -59,7 +59,7 @@ Partial Public Class frmActiveFileMgr
             s_iCountDown -= 1
             If s_iCountDown = 0 Then
 
-                RalvibexVb_TerminateOk(Me)
+                AccVb_TerminateOk(Me)
 
             End If
 
@@ -94,7 +94,7 @@ Partial Public Class frmActiveFileMgr
                 ' Auch aus der ListBox-Liste entfernen.
                 lb.Items.RemoveAt(I)
 
-            ElseIf RalvibexVb_AppStatus = APPSTATUS.RUNNING Then
+            ElseIf AccVb_AppStatus = APPSTATUS.RUNNING Then
 
                 oActiveFile.TriggerTimer()
 
@@ -110,7 +110,7 @@ Partial Public Class frmActiveFileMgr
 
                 If Now.Ticks >= m_i64TcDisplayFrm Then
 
-                    RalvibexVb_ShowAtMousePos(Me, -20, -80)
+                    AccVb_ShowAtMousePos(Me, -20, -80)
 
                     ' Showing-trick: Sichtbarkeitsbedürfnis der frmActiveFileMgr bis
                     ' endgültig abtun (nach  ShowAtMousePos)

@@ -255,7 +255,7 @@ Public Class frmDynDir
                 End If
                 AccVb_AddBackslash(sPath)
                 ' Pathes containing '..\' are calculated relative to the Application Base-Path!
-                CutDoubleDotDirs(sPath)
+                AccVb_CutDoubleDotDirs(sPath)
                 ' Only drives that CheckDrive did not find ready are attached. Ready drives are
                 ' already in m_sbConnectedDriveLetters.
                 If Len(sDrive) = 1 AndAlso InStr(m_sbConnectedDriveLetters.ToString, sDrive) = 0 Then

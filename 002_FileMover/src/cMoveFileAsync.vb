@@ -89,7 +89,7 @@ Public Class cMoveFileAsync
         End Set
     End Property
 
-    Private Sub m_oMpfa_evMpfaCopy(ByRef sFilePathSrc As String, ByRef sFilePathDst As String, lEno As Integer, ByRef sErrMsg As String, ByRef sUsrData As String) Handles m_oMpfa.evMpfaCopy
+    Private Sub m_oMpfa_evMpfaCopy(sFilePathSrc As String, sFilePathDst As String, lEno As Integer, sErrMsg As String, sUsrData As String) Handles m_oMpfa.evMpfaCopy
         ' Events that arrive while the application is not running are ignored, so they are neither
         ' counted nor acted on.
         If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
@@ -133,7 +133,7 @@ Public Class cMoveFileAsync
     ''' This is the last event of a move. The object disposes itself at the end whether the delete
     ''' succeeded or failed.
     ''' </summary>
-    Private Sub m_oMpfa_evMpfaDelete(ByRef sFilePath As String, lEno As Integer, ByRef sErrMsg As String, ByRef sUsrData As String) Handles m_oMpfa.evMpfaDelete
+    Private Sub m_oMpfa_evMpfaDelete(sFilePath As String, lEno As Integer, sErrMsg As String, sUsrData As String) Handles m_oMpfa.evMpfaDelete
         If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
             ' Count #####################################################
             frmSystemMonitor.FilesDeleted(Me, 1)
