@@ -6,6 +6,9 @@ Public Module Program
     Public Sub Main(ByVal asArgs() As String)
         AccVbLib.AccVbLib.AccVb_SilentMode = True
         AccVbLib.AccVbLib.AccVb_Init("Tests", "Tests", "de-DE", False, ",", Nothing)
+#Disable Warning BC40000
+        If asArgs(0) = "mpfsync" Then Console.WriteLine(New cMultipointFileSync().Store({1}, "x.txt").ToString) : Exit Sub
+#Enable Warning BC40000
         AccVbLib.AccVbLib.AccVb_AppIsRunning()
         Select Case asArgs(0)
             Case "dyndir"
