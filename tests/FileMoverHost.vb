@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One FileMover main window for all FileMover tests, started as the program starts it: with a
-''' source, two destination roots and a status folder on its command line. A file and a folder
-''' tree are already there at the start.
+''' source, two destination roots and a status folder on its command line. A file, an empty sub
+''' folder of the source and a destination folder tree are already there at the start.
 ''' </summary>
 Public Module FileMoverHost
     Public sSrc, sDst1, sDst2, sStatus As String
@@ -15,6 +15,7 @@ Public Module FileMoverHost
         sDst2 = Path.Combine(sRoot, "dst2")
         sStatus = Path.Combine(sRoot, "status")
         Directory.CreateDirectory(Path.Combine(sSrc, "old"))
+        Directory.CreateDirectory(Path.Combine(sSrc, "sub2"))
         File.WriteAllText(Path.Combine(sSrc, "old", "pre.txt"), "before start")
         Directory.CreateDirectory(Path.Combine(sDst1, "tree", "leaf"))
         Directory.CreateDirectory(sDst2)
