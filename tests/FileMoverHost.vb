@@ -30,6 +30,13 @@ Public Module FileMoverHost
         Return DirectCast(Main.Controls.Find(sName, True)(0), T)
     End Function
 
+    ''' <summary>
+    ''' Clicks the button as the mouse does (unselectable buttons take no PerformClick).
+    ''' </summary>
+    Public Sub Click(ByVal sName As String)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Ctl(Of Control)(sName), {EventArgs.Empty})
+    End Sub
+
     Public Function Led(ByVal i As Integer) As ctlLed.LEDSTATUS
         Return Ctl(Of ctlLedArray)("LedArray").Led(i).LedStat(False)
     End Function

@@ -75,6 +75,140 @@ Public Class FileMoverTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub F6_RoutineCallFilesAlarmFilesAndTheMessageBox()
+        Ui.Run(Sub()
+                   FileMoverHost.Main()
+                   Dim fCount = Function(sKind As String) Directory.GetFiles(sStatus, sKind & "_*").Length
+                   Assert.True(fCount("RoutineCall") >= 1, String.Join(" ", Directory.GetFiles(sStatus)))
+                   Dim iCalls As Integer = fCount("RoutineCall")
+                   Ctl(Of TextBox)("tbRoutineCallIntervalMin").Text = "2"
+                   Assert.True(WaitFor(Function() fCount("RoutineCall") = iCalls + 1, 3))
+                   Assert.Contains("NextCallWithinSec=120", File.ReadAllText(Directory.GetFiles(sStatus, "RoutineCall_*").Max))
+                   Dim iAlarms As Integer = fCount("Alarm")
+                   AccVb_Msg(Nothing, AccVbLib.AccVbLib.MSGLEVEL.MSGLEVEL_WARNING, "TestModule", "only a warning")
+                   Assert.Equal(iAlarms, fCount("Alarm"))
+                   AccVb_Msg(Nothing, AccVbLib.AccVbLib.MSGLEVEL.MSGLEVEL_ERR, "TestModule", "went wrong", "do this")
+                   Assert.Matches("^\d\d:\d\d:\d\d Error from module 'TestModule'" & vbCrLf & "went wrong" & vbCrLf & "do this$", Ctl(Of TextBox)("tbMsg").Text)
+                   Assert.Equal(iAlarms + 1, fCount("Alarm"))
+                   Assert.Contains("Error from module 'TestModule': went wrong, do this", File.ReadAllText(Directory.GetFiles(sStatus, "Alarm_*").Max))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub F7_LogFileAndLogWindowWithTheSelectedTypes()
+        Ui.Run(Sub()
+                   FileMoverHost.Main()
+                   LogMgr.LogMsg("F7", "selected type 6", 6)
+                   LogMgr.LogMsg("F7", "unselected type 8", 8)
+                   Dim sLog As String = File.ReadAllText(LogMgr.LogFilePathName)
+                   Assert.Contains("selected type 6", sLog)
+                   Assert.DoesNotContain("unselected type 8", sLog)
+                   Click("cbShowLog")
+                   Assert.True(frmLogWin.Visible)
+                   Assert.False(frmLogWin.clbLogSelection.GetItemChecked(8))
+                   Assert.True(frmLogWin.clbLogSelection.GetItemChecked(17))
+                   Assert.True(WaitFor(Function() frmLogWin.tbLog.Text.Contains("selected type 6"), 3))
+                   frmLogWin.Hide()
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub F8_SystemMonitorShowsItsFiguresAndTheLogTheMemory()
+        Ui.Run(Sub()
+                   FileMoverHost.Main()
+                   Ctl(Of Button)("cbShowSystemMonitor").PerformClick()
+                   Dim frm As Form = Application.OpenForms.OfType(Of FileMover.frmSystemMonitor).First
+                   Assert.True(frm.Visible)
+                   Assert.True(WaitFor(Function() Monitor().Contains("Files deleted: "), 3))
+                   Assert.Matches("Elapsed operating time: \d\d:\d\d hh:mm\r?\nReactivity level: \d+%\r?\nGC.TotalMemory: \d+ MB\r?\nDirectories created: \d+\r?\nFiles copied: \d+\r?\nFiles deleted: \d+", Monitor())
+                   Assert.Matches("RAM: MemoryLoad=\d+%" & vbCrLf & "VirtAvail=\d+MB", File.ReadAllText(LogMgr.LogFilePathName))
+                   frm.Hide()
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub F9_ObjectsAndPendingWindowsListTheirObjects()
+        Ui.Run(Sub()
+                   FileMoverHost.Main()
+                   Click("cbObjMgr")
+                   Assert.True(ObjectMgr.Visible)
+                   Assert.True(WaitFor(Function() ObjectMgr.lb.Items.Cast(Of String).Any(Function(s) s.StartsWith("GaldeLia.cDirWatch(" & sSrc)), 3))
+                   Dim oPending As New cSharedParamFile(Path.Combine(NewDir("F9"), "p.txt"))
+                   Click("cbShowPendingObjects")
+                   Assert.True(PendingObjects.Visible)
+                   Assert.True(WaitFor(Function() PendingObjects.lb.Items.Contains(oPending.ToString), 3))
+                   oPending.MarkForDispose()
+                   ObjectMgr.Hide() : PendingObjects.Hide()
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub F10_HelpWindowLinkStartsTheBrowser()
+        Ui.Run(Sub()
+                   FileMoverHost.Main()
+                   ' A browser on the PATH that notes the address it got.
+                   Dim sBin As String = NewDir("F10")
+                   Dim sNote As String = Path.Combine(sBin, "address.txt")
+                   File.WriteAllText(Path.Combine(sBin, "IExplore.exe"), "#!/bin/sh" & vbLf & "echo ""$@"" > '" & sNote & "'" & vbLf)
+                   Process.Start("chmod", "+x " & Path.Combine(sBin, "IExplore.exe")).WaitForExit()
+                   Environment.SetEnvironmentVariable("PATH", sBin & ":" & Environment.GetEnvironmentVariable("PATH"))
+                   Click("cbShowHelp")
+                   Dim frm As frmPopupMsg = Application.OpenForms.OfType(Of frmPopupMsg).Last
+                   Assert.True(frm.Visible)
+                   Assert.Contains("--> https://docs.example/FileMover.pdf", frm.rtb.Text)
+                   GetType(RichTextBox).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                       Invoke(frm.rtb, {New LinkClickedEventArgs("https://docs.example/FileMover.pdf")})
+                   Assert.True(WaitFor(Function() File.Exists(sNote) AndAlso File.ReadAllText(sNote).Contains("https://docs.example/FileMover.pdf")))
+                   frm.Close()
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub F11_DroppedFoldersFillTheBoxJoinedByBars()
+        Ui.Run(Sub()
+                   FileMoverHost.Main()
+                   Dim tb As TextBox = Ctl(Of TextBox)("tbDstPath")
+                   Dim oData As New DataObject(DataFormats.FileDrop, {sDst2, sDst1})
+                   Dim e As New DragEventArgs(oData, 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
+                   Dim fRaise = Sub(sName As String) GetType(Control).GetMethod(sName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tb, {e})
+                   fRaise("OnDragOver")
+                   Assert.Equal(DragDropEffects.All, e.Effect)
+                   fRaise("OnDragDrop")
+                   Assert.Equal(sDst2 & "|" & sDst1, tb.Text)
+                   tb.Text = sDst1 & "|" & sDst2
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub F12_ClosingAsksNoKeepsFileMoverYesEndsIt()
+        Ui.Run(Sub()
+                   Dim frm As Form = FileMoverHost.Main()
+                   AnswerMsgBox("No")
+                   frm.Close()
+                   Assert.True(frm.Visible AndAlso Not frm.IsDisposed)
+                   Assert.Contains("User has cancelled 'Wollen Sie", File.ReadAllText(LogMgr.LogFilePathName))
+               End Sub)
+        Dim sOut As String = Program.RunSelf("filemover-yes", NewDir("F12"))
+        Assert.Contains("User has confirmed 'Wollen Sie", sOut)
+        Assert.Contains("Terminating ", sOut)
+    End Sub
+
+    ''' <summary>
+    ''' Answers the next message box with the button as a user does.
+    ''' </summary>
+    Public Shared Sub AnswerMsgBox(ByVal sButton As String)
+        Dim tmr As New Timer With {.Interval = 50}
+        AddHandler tmr.Tick, Sub()
+                                 For Each frm As Form In Application.OpenForms.Cast(Of Form).ToArray
+                                     For Each cb As Button In frm.Controls.OfType(Of Button)
+                                         If cb.Text.Replace("&", "") = sButton AndAlso frm.Modal Then tmr.Stop() : cb.PerformClick() : Exit Sub
+                                     Next
+                                 Next
+                             End Sub
+        tmr.Start()
+    End Sub
+
     ''' <summary>
     ''' The system monitor's text.
     ''' </summary>

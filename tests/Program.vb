@@ -11,6 +11,22 @@ Public Module Program
 #Enable Warning BC40000
         AccVbLib.AccVbLib.AccVb_AppIsRunning()
         Select Case asArgs(0)
+            Case "filemover-yes"
+                ' FileMover on three new folders is closed and the question answered Yes; its log
+                ' entries are printed when the program has ended.
+                For Each sDir As String In {"src", "dst", "status"}
+                    Directory.CreateDirectory(Path.Combine(asArgs(1), sDir))
+                Next
+                AccVbLib.AccVbLib.AccVb_CmdLineArgs = New cCmdLineArgs({"FileMover.exe", Path.Combine(asArgs(1), "src"), Path.Combine(asArgs(1), "dst"), Path.Combine(asArgs(1), "status")})
+                AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Console.Write(File.ReadAllText(LogMgr.LogFilePathName))
+                Dim frm As New FileMover.frmMain
+                Dim tmr As New Timer With {.Interval = 1000, .Enabled = True}
+                AddHandler tmr.Tick, Sub()
+                                         tmr.Stop()
+                                         FileMoverTests.AnswerMsgBox("Yes")
+                                         frm.Close()
+                                     End Sub
+                Application.Run(frm)
             Case "dyndir"
                 DynDir.SetPath(0, "g7one", "dyn\one", "First path", DIR_CHANGE_MODE.DCM_FREE)
                 Console.WriteLine(DynDir.GetDirPath(0))

@@ -38,7 +38,7 @@ Public Module Ui
                                exFailure = ex
                            End Try
                        End Sub)
-        If exFailure IsNot Nothing Then Throw New Exception(exFailure.Message, exFailure)
+        If exFailure IsNot Nothing Then Throw New Exception(exFailure.ToString, exFailure)
     End Sub
 
     ''' <summary>

@@ -168,8 +168,8 @@ Namespace AccVbLib
                 Application.DoEvents()
                 Threading.Thread.Sleep(10)
             Loop
-            m_eAppStatus = APPSTATUS.APPSTATUS_SHUTDOWN
             RaiseEvent evTerminate(sCause)
+            m_eAppStatus = APPSTATUS.APPSTATUS_SHUTDOWN
             Application.Exit()
         End Sub
 
