@@ -27,6 +27,14 @@ Public Module Program
                                          frm.Close()
                                      End Sub
                 Application.Run(frm)
+            Case "activefile"
+                ' The file's content is set and the program ends at once: the active file manager
+                ' shows itself and lets the program end when the write is on disk.
+                AccVbLib.AccVbLib.AccVb_CmdLineArgs = New cCmdLineArgs({"Tests.exe", "DisplayFileMgrSec=0"})
+                AddHandler AccVbLib.AccVbLib.evTerminate, Sub(sCause) If ActiveFileMgr.Visible Then Console.WriteLine("file manager shown")
+                Dim o As New cActiveFileString(asArgs(1))
+                o.FileContent = asArgs(2)
+                AccVb_Terminate("test end")
             Case "dyndir"
                 DynDir.SetPath(0, "g7one", "dyn\one", "First path", DIR_CHANGE_MODE.DCM_FREE)
                 Console.WriteLine(DynDir.GetDirPath(0))
