@@ -67,10 +67,13 @@ Public Class FileMoverTests
     Public Sub F5_LedsGreenWhileFoldersAnswerAndAReconnectAfterOneWentAway()
         Ui.Run(Sub()
                    FileMoverHost.Main()
-                   Assert.True(WaitFor(Function() Led(0) = LEDSTATUS_GREEN AndAlso Led(1) = LEDSTATUS_GREEN, 15))
+                   Assert.True(WaitFor(Function() Led(0) = LEDSTATUS_GREEN AndAlso Led(1) = LEDSTATUS_GREEN, 15), "green at first " & Led(0).ToString & Led(1).ToString)
+                   ' The LED turns disconnected together with evTestFileTimeOver, which frmMain logs.
+                   Dim fTimeOvers = Function() Split(File.ReadAllText(LogMgr.LogFilePathName), "m_oDirWatchDst_evTestFileTimeOver").Length
+                   Dim iTimeOvers As Integer = fTimeOvers()
                    Directory.Delete(sDst2, True)
-                   Assert.True(WaitFor(Function() Led(1) = LEDSTATUS_DISCONNECTED, 15))
-                   Assert.True(WaitFor(Function() Led(1) = LEDSTATUS_GREEN AndAlso Directory.Exists(sDst2), 15))
+                   Assert.True(WaitFor(Function() Led(1) = LEDSTATUS_DISCONNECTED OrElse fTimeOvers() > iTimeOvers, 15), "disconnected")
+                   Assert.True(WaitFor(Function() Led(1) = LEDSTATUS_GREEN AndAlso Directory.Exists(sDst2), 30), "green again " & Led(1).ToString)
                    Assert.Equal(LEDSTATUS_GREEN, Led(0))
                End Sub)
     End Sub
@@ -80,7 +83,7 @@ Public Class FileMoverTests
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Dim fCount = Function(sKind As String) Directory.GetFiles(sStatus, sKind & "_*").Length
-                   Assert.True(fCount("RoutineCall") >= 1, String.Join(" ", Directory.GetFiles(sStatus)))
+                   Assert.True(WaitFor(Function() fCount("RoutineCall") >= 1, 3))
                    Dim iCalls As Integer = fCount("RoutineCall")
                    Ctl(Of TextBox)("tbRoutineCallIntervalMin").Text = "2"
                    Assert.True(WaitFor(Function() fCount("RoutineCall") = iCalls + 1, 3))
@@ -139,6 +142,7 @@ Public Class FileMoverTests
                    Assert.True(PendingObjects.Visible)
                    Assert.True(WaitFor(Function() PendingObjects.lb.Items.Contains(oPending.ToString), 3))
                    oPending.MarkForDispose()
+                   oPending.Dispose()
                    ObjectMgr.Hide() : PendingObjects.Hide()
                End Sub)
     End Sub

@@ -75,12 +75,12 @@ Public Class GaldeLiaTests
                        Dim o As New cSharedParamFile(sDir)
                        Assert.True(WaitFor(Function() sMsg.StartsWith("Fehlernummer ")))
                        Assert.Matches("^Fehlernummer \d+ \(.+\)" & vbLf & "!$", sMsg)
-                       o.MarkForDispose()
+                       o.Dispose()
                        AccVbLib.AccVbLib.AccVb_LanguageSpecifier = "de-DE"
                        sMsg = ""
                        o = New cSharedParamFile(sDir)
                        Assert.True(WaitFor(Function() sMsg.StartsWith("Fehler ")))
-                       o.MarkForDispose()
+                       o.Dispose()
                    Finally
                        RemoveHandler AccVbLib.AccVbLib.evMsg, h
                        File.Delete(sLangFile)
@@ -91,7 +91,7 @@ Public Class GaldeLiaTests
 End Class
 
 ''' <summary>
-''' The DynDir paths the tests register once: g7one and g7two (two roots) below the program.
+''' The DynDir paths the tests register once below the program: g7one, g7two (two roots), g8gone.
 ''' </summary>
 Public Module DynDirHost
     Private m_bRegistered As Boolean = False
@@ -108,6 +108,7 @@ Public Module DynDirHost
         File.Delete(CfgFile)
         DynDir.SetPath(0, "g7one", "dyn\one", "First path", DIR_CHANGE_MODE.DCM_FREE)
         DynDir.SetPath(1, "g7two", "dyn\a|dyn\b", "", DIR_CHANGE_MODE.DCM_LOCAL)
+        DynDir.SetPath(2, "g8gone", "dyn\gone", "Goes away", DIR_CHANGE_MODE.DCM_SYSTEM)
         DynDir.SetMultiFileAccess(2)
     End Sub
 End Module
