@@ -119,11 +119,38 @@ Namespace AccVbLib
     End Class
 
     ''' <summary>
+    ''' A tool window: refreshes its content every second while visible and hides instead of closing
+    ''' when the user closes it.
+    ''' </summary>
+    Public MustInherit Class frmToolWindow
+        Inherits AccVbForm
+
+        Protected MustOverride Sub RefreshContent()
+
+        Private Sub Me_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
+            If Visible Then
+                TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TT_EVERY_SECOND)
+                RefreshContent()
+            Else
+                TimerMgr.Unsubscribe(Me)
+            End If
+        End Sub
+
+        Private Sub Me_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+            If e.CloseReason = CloseReason.UserClosing Then e.Cancel = True : Hide()
+        End Sub
+
+        Private Sub Me_evTimer(ByVal eTimerType As frmTimerMgr.TIMER_TYPE, ByVal dblTimerValue As Double) Handles Me.evTimer
+            RefreshContent()
+        End Sub
+    End Class
+
+    ''' <summary>
     ''' A window listing objects (ObjectMgr: the live ones, PendingObjects: those with unsaved work).
     ''' Objects are held weakly, so the list shows only those still alive.
     ''' </summary>
     Public Class frmObjList
-        Inherits AccVbForm
+        Inherits frmToolWindow
 
         Public WithEvents lb As New ListBox With {.Dock = DockStyle.Fill}
         Private ReadOnly m_lwr As New List(Of WeakReference)
@@ -152,20 +179,7 @@ Namespace AccVbLib
             End SyncLock
         End Function
 
-        Private Sub Me_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
-            If Visible Then
-                TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TT_EVERY_SECOND)
-                Me_evTimer(frmTimerMgr.TIMER_TYPE.TT_EVERY_SECOND, 0)
-            Else
-                TimerMgr.Unsubscribe(Me)
-            End If
-        End Sub
-
-        Private Sub Me_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-            If e.CloseReason = CloseReason.UserClosing Then e.Cancel = True : Hide()
-        End Sub
-
-        Private Sub Me_evTimer(ByVal eTimerType As frmTimerMgr.TIMER_TYPE, ByVal dblTimerValue As Double) Handles Me.evTimer
+        Protected Overrides Sub RefreshContent()
             lb.BeginUpdate()
             lb.Items.Clear()
             For Each o As Object In GetObjects()

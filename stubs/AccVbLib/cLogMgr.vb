@@ -109,7 +109,7 @@ Namespace AccVbLib
     ''' The log window: the type selection and the recent entries.
     ''' </summary>
     Public Class frmLogWindow
-        Inherits AccVbForm
+        Inherits frmToolWindow
 
         Public clbLogSelection As New CheckedListBox With {.Dock = DockStyle.Left, .Width = 150, .CheckOnClick = True}
         Public tbLog As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Both, .WordWrap = False}
@@ -124,20 +124,7 @@ Namespace AccVbLib
             Controls.Add(clbLogSelection)
         End Sub
 
-        Private Sub Me_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
-            If Visible Then
-                TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TT_EVERY_SECOND)
-                Me_evTimer(frmTimerMgr.TIMER_TYPE.TT_EVERY_SECOND, 0)
-            Else
-                TimerMgr.Unsubscribe(Me)
-            End If
-        End Sub
-
-        Private Sub Me_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-            If e.CloseReason = CloseReason.UserClosing Then e.Cancel = True : Hide()
-        End Sub
-
-        Private Sub Me_evTimer(ByVal eTimerType As frmTimerMgr.TIMER_TYPE, ByVal dblTimerValue As Double) Handles Me.evTimer
+        Protected Overrides Sub RefreshContent()
             Dim sText As String = Join(LogMgr.RecentEntries, vbCrLf)
             If tbLog.Text <> sText Then tbLog.Text = sText : tbLog.SelectionStart = sText.Length : tbLog.ScrollToCaret()
         End Sub
