@@ -23,7 +23,6 @@ Public Class cDirWatch
 
     Private ReadOnly m_sPathes As String
     Private ReadOnly m_asRoots() As String
-    Private ReadOnly m_sFilter As String
     Private ReadOnly m_bIncludeSubdirectories As Boolean
     Private ReadOnly m_bReportDeleted As Boolean
     Private ReadOnly m_afsw() As FileSystemWatcher
@@ -54,7 +53,6 @@ Public Class cDirWatch
     Public Sub New(ByVal sPathes As String, ByVal sFilter As String, ByVal bIncludeSubdirectories As Boolean,
                    ByVal bReportDeleted As Boolean, ByVal eNotifyFilters As NotifyFilters)
         m_sPathes = sPathes
-        m_sFilter = sFilter
         m_bIncludeSubdirectories = bIncludeSubdirectories
         m_bReportDeleted = bReportDeleted
         InstanceName = InstanceName & "(" & sPathes & ")"
@@ -75,7 +73,6 @@ Public Class cDirWatch
     Private Sub Me_evDispose() Handles Me.evDispose
         m_bAutoTest = False
         For i As Integer = 0 To m_asRoots.Length - 1
-            If m_acfswa(i) IsNot Nothing Then RemoveHandler m_acfswa(i).evReady, AddressOf m_acfswa_evReady
             If m_afsw(i) IsNot Nothing Then
                 m_afsw(i).EnableRaisingEvents = False
                 m_afsw(i).Dispose()

@@ -9,7 +9,6 @@ Namespace AccVbLib
             LEDSTATUS_OFF = 0
             LEDSTATUS_GREEN
             LEDSTATUS_YELLOW
-            LEDSTATUS_RED
             LEDSTATUS_DISCONNECTED
         End Enum
 
@@ -39,7 +38,6 @@ Namespace AccVbLib
             Select Case m_eStat
                 Case LEDSTATUS.LEDSTATUS_GREEN : c = Color.Lime
                 Case LEDSTATUS.LEDSTATUS_YELLOW : c = Color.Yellow
-                Case LEDSTATUS.LEDSTATUS_RED : c = Color.Red
                 Case LEDSTATUS.LEDSTATUS_DISCONNECTED : c = Color.DarkRed
                 Case Else : c = Color.Gray
             End Select

@@ -28,9 +28,7 @@ Namespace AccVbLib
             Info = 4
             LMT_Info = 4
             Verbose = 5
-            UserAction = 6
             Detailed = 7
-            Messages = 13
             Fatal = 17
         End Enum
         Public Const LogTypeCount As Integer = 18
