@@ -26,8 +26,7 @@ Public Class DirWatchTests
                        ' A threshold typed into the box and one dragged on the bar are kept.
                        Row(1, "tbThreshold").Text = "0"
                        Dim pb As Control = Row(0, "pb")
-                       GetType(Control).GetMethod("OnMouseMove", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
-                           Invoke(pb, {New MouseEventArgs(MouseButtons.Left, 1, pb.ClientRectangle.Width, 1, 0)})
+                       Raise(pb, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 1, pb.ClientRectangle.Width, 1, 0))
                        Assert.Equal("0", Row(0, "tbThreshold").Text)
                        Assert.True(WaitFor(Function() File.ReadAllText(sThresholds).StartsWith("g7one=0" & vbCrLf & "g7two=0")))
                        ' The next refresh gives the all-clear once for each, and no repeated error.
@@ -35,16 +34,10 @@ Public Class DirWatchTests
                        Assert.True(WaitFor(Function() lsMsgs.Count = 5, 3))
                        Assert.Contains(lsMsgs, Function(s) s.Contains("besteht nicht mehr"))
                        ' A click on the path shows the hint for its change mode.
-                       Dim sTitle As String = Nothing
-                       Dim tmr As New Timer With {.Interval = 50}
-                       AddHandler tmr.Tick, Sub()
-                                                Dim frm As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal)
-                                                If frm IsNot Nothing Then tmr.Stop() : sTitle = frm.Text : frm.Close()
-                                            End Sub
-                       tmr.Start()
+                       AnswerMsgBox("OK")
                        AccVbLib.AccVbLib.AccVb_SilentMode = False
-                       GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Row(0, "tbPath"), {EventArgs.Empty})
-                       Assert.Equal("Hinweise zur Konfiguration des Dateipfades " & DynDir.GetDirPath(0), sTitle)
+                       Raise(Row(0, "tbPath"), "OnClick", EventArgs.Empty)
+                       Assert.Equal("Hinweise zur Konfiguration des Dateipfades " & DynDir.GetDirPath(0), LastMsgBoxTitle)
                    Finally
                        AccVbLib.AccVbLib.AccVb_SilentMode = True
                        RemoveHandler AccVbLib.AccVbLib.evMsg, h

@@ -30,11 +30,8 @@ Public Module FileMoverHost
         Return DirectCast(Main.Controls.Find(sName, True)(0), T)
     End Function
 
-    ''' <summary>
-    ''' Clicks the button as the mouse does (unselectable buttons take no PerformClick).
-    ''' </summary>
     Public Sub Click(ByVal sName As String)
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Ctl(Of Control)(sName), {EventArgs.Empty})
+        Raise(Ctl(Of Control)(sName), "OnClick", EventArgs.Empty)
     End Sub
 
     Public Function Led(ByVal i As Integer) As ctlLed.LEDSTATUS

@@ -161,8 +161,7 @@ Public Class FileMoverTests
                    Dim frm As frmPopupMsg = Application.OpenForms.OfType(Of frmPopupMsg).Last
                    Assert.True(frm.Visible)
                    Assert.Contains("--> https://docs.example/FileMover.pdf", frm.rtb.Text)
-                   GetType(RichTextBox).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
-                       Invoke(frm.rtb, {New LinkClickedEventArgs("https://docs.example/FileMover.pdf")})
+                   Raise(frm.rtb, "OnLinkClicked", New LinkClickedEventArgs("https://docs.example/FileMover.pdf"))
                    Assert.True(WaitFor(Function() File.Exists(sNote) AndAlso File.ReadAllText(sNote).Contains("https://docs.example/FileMover.pdf")))
                    frm.Close()
                End Sub)
@@ -175,10 +174,9 @@ Public Class FileMoverTests
                    Dim tb As TextBox = Ctl(Of TextBox)("tbDstPath")
                    Dim oData As New DataObject(DataFormats.FileDrop, {sDst2, sDst1})
                    Dim e As New DragEventArgs(oData, 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
-                   Dim fRaise = Sub(sName As String) GetType(Control).GetMethod(sName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tb, {e})
-                   fRaise("OnDragOver")
+                   Raise(tb, "OnDragOver", e)
                    Assert.Equal(DragDropEffects.All, e.Effect)
-                   fRaise("OnDragDrop")
+                   Raise(tb, "OnDragDrop", e)
                    Assert.Equal(sDst2 & "|" & sDst1, tb.Text)
                    tb.Text = sDst1 & "|" & sDst2
                End Sub)
@@ -196,21 +194,6 @@ Public Class FileMoverTests
         Dim sOut As String = Program.RunSelf("filemover-yes", NewDir("F12"))
         Assert.Contains("User has confirmed 'Wollen Sie", sOut)
         Assert.Contains("Terminating ", sOut)
-    End Sub
-
-    ''' <summary>
-    ''' Answers the next message box with the button as a user does.
-    ''' </summary>
-    Public Shared Sub AnswerMsgBox(ByVal sButton As String)
-        Dim tmr As New Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 For Each frm As Form In Application.OpenForms.Cast(Of Form).ToArray
-                                     For Each cb As Button In frm.Controls.OfType(Of Button)
-                                         If cb.Text.Replace("&", "") = sButton AndAlso frm.Modal Then tmr.Stop() : cb.PerformClick() : Exit Sub
-                                     Next
-                                 Next
-                             End Sub
-        tmr.Start()
     End Sub
 
     ''' <summary>

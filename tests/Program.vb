@@ -23,7 +23,7 @@ Public Module Program
                 Dim tmr As New Timer With {.Interval = 1000, .Enabled = True}
                 AddHandler tmr.Tick, Sub()
                                          tmr.Stop()
-                                         FileMoverTests.AnswerMsgBox("Yes")
+                                         AnswerMsgBox("Yes")
                                          frm.Close()
                                      End Sub
                 Application.Run(frm)

@@ -62,4 +62,32 @@ Public Module Ui
         Directory.CreateDirectory(sDir)
         Return sDir
     End Function
+
+    ''' <summary>
+    ''' Raises a control's event as the user's mouse or keyboard does, through its protected OnX
+    ''' method (buttons that take no focus ignore PerformClick).
+    ''' </summary>
+    Public Sub Raise(ByVal oControl As Control, ByVal sMethod As String, ByVal e As EventArgs)
+        oControl.GetType.GetMethod(sMethod, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oControl, {e})
+    End Sub
+
+    ''' <summary>
+    ''' The title of the last message box that AnswerMsgBox answered.
+    ''' </summary>
+    Public LastMsgBoxTitle As String
+
+    ''' <summary>
+    ''' Answers the next message box with the button as a user does.
+    ''' </summary>
+    Public Sub AnswerMsgBox(ByVal sButton As String)
+        Dim tmr As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler tmr.Tick, Sub()
+                                 For Each frm As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToArray
+                                     For Each cb As Button In frm.Controls.OfType(Of Button)
+                                         If cb.Text.Replace("&", "") = sButton Then tmr.Stop() : LastMsgBoxTitle = frm.Text : cb.PerformClick() : Exit Sub
+                                     Next
+                                 Next
+                             End Sub
+        tmr.Start()
+    End Sub
 End Module
