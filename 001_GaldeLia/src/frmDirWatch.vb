@@ -14,7 +14,6 @@ Public Class frmDirWatch
 
     Public WithEvents cbInfo As New Button With {.Text = "DirWatch", .AutoSize = True}
     Private WithEvents m_oThresholds As cSharedParamFile
-    Private ReadOnly m_loRows As New List(Of ctlDirWatch)
 
     Public Sub New()
         Text = " DirWatch"
@@ -44,7 +43,6 @@ Public Class frmDirWatch
             If Len(oPathData.PathId) = 0 Then Continue For
             Dim oRow As New ctlDirWatch With {.Dock = DockStyle.Top}
             Controls.Add(oRow)
-            m_loRows.Insert(0, oRow)
             AddHandler oRow.evValueChanged, AddressOf Row_evValueChanged
             oRow.Tag = i
             oRow.Init(i, RowLabel(i), DynDir.GetDirPath(i), oPathData.DirChangeMode, m_oThresholds.GetValue(oPathData.PathId, "0"), oPathData.PathId)
@@ -57,7 +55,7 @@ Public Class frmDirWatch
     End Sub
 
     Private Sub LanguageHandler()
-        For Each oRow As ctlDirWatch In m_loRows
+        For Each oRow As ctlDirWatch In Controls.OfType(Of ctlDirWatch)()
             oRow.LanguageHandler(RowLabel(CInt(oRow.Tag)))
         Next
     End Sub
