@@ -11,6 +11,7 @@ Public Class DirWatchTests
                    File.WriteAllText(sThresholds, "g7one=999999" & vbCrLf & "g7two=999999")
                    Directory.Delete(DynDir.GetDirPath(2), True)
                    Dim lsMsgs As New List(Of String)
+                   Dim sLangFile As String = AccVbLib.AccVbLib.AccVb_BasePathLanguageFiles & "GaldeLia.xx-XX.lang"
                    Dim h As AccVbLib.AccVbLib.evMsgEventHandler = Sub(sender As Object, ByRef e As AccVbLib.AccVbLib.MsgEventArgs) If e.sModule.StartsWith("Dateipfad") Then lsMsgs.Add(e.sMsg)
                    AddHandler AccVbLib.AccVbLib.evMsg, h
                    Try
@@ -21,6 +22,8 @@ Public Class DirWatchTests
                        Assert.Equal(CStr(Math.Round(oDrive.TotalSize / 1024D / 1024 / 1024, 3)), Row(0, "tbCapacity").Text)
                        Assert.Equal(Color.Red, Row(0, "pb").BackColor)
                        Assert.StartsWith("3: ", Row(2, "tbError").Text)
+                       ' The error text lies over the row's boxes and bar.
+                       Assert.Equal(0, Row(2, "tbError").Parent.Controls.GetChildIndex(Row(2, "tbError")))
                        Assert.Equal(3, lsMsgs.Count)
                        Assert.Contains(lsMsgs, Function(s) s.Contains(DynDir.GetDirPath(2)) AndAlso s.Contains("nicht erreichbar"))
                        ' A threshold typed into the box and one dragged on the bar are kept.
@@ -33,6 +36,14 @@ Public Class DirWatchTests
                        Assert.True(WaitFor(Function() Row(1, "pb").BackColor = Color.Yellow, 35))
                        Assert.True(WaitFor(Function() lsMsgs.Count = 5, 3))
                        Assert.Contains(lsMsgs, Function(s) s.Contains("besteht nicht mehr"))
+                       ' After a language change (G10) the rows show the new language's texts.
+                       Dim oRow As Object = Row(0, "tbPath").Parent
+                       Dim oTip As ToolTip = oRow.ToolTip1
+                       File.WriteAllText(sLangFile, "Version=2.0.5.6" & vbCrLf & "65=Pfadtext" & vbCrLf)
+                       AccVbLib.AccVbLib.AccVb_LanguageSpecifier = "xx-XX"
+                       Assert.Equal("Pfadtext", oTip.GetToolTip(Row(0, "tbPath")))
+                       AccVbLib.AccVbLib.AccVb_LanguageSpecifier = "de-DE"
+                       Assert.StartsWith("Dieses Verzeichnis", oTip.GetToolTip(Row(0, "tbPath")))
                        ' A click on the path shows the hint for its change mode.
                        AnswerMsgBox("OK")
                        AccVbLib.AccVbLib.AccVb_SilentMode = False
@@ -40,6 +51,8 @@ Public Class DirWatchTests
                        Assert.Equal("Hinweise zur Konfiguration des Dateipfades " & DynDir.GetDirPath(0), LastMsgBoxTitle)
                    Finally
                        AccVbLib.AccVbLib.AccVb_SilentMode = True
+                       AccVbLib.AccVbLib.AccVb_LanguageSpecifier = "de-DE"
+                       File.Delete(sLangFile)
                        RemoveHandler AccVbLib.AccVbLib.evMsg, h
                    End Try
                End Sub)

@@ -70,9 +70,19 @@ Public Class FileMoverTests
                    Assert.True(WaitFor(Function() Led(0) = LEDSTATUS_GREEN AndAlso Led(1) = LEDSTATUS_GREEN, 15), "green at first " & Led(0).ToString & Led(1).ToString)
                    ' The LED turns disconnected together with evTestFileTimeOver, which frmMain logs.
                    Dim fTimeOvers = Function() Split(File.ReadAllText(LogMgr.LogFilePathName), "m_oDirWatchDst_evTestFileTimeOver").Length
+                   Dim fReconnects = Function() Split(File.ReadAllText(LogMgr.LogFilePathName), "Reconnect starts...").Length
                    Dim iTimeOvers As Integer = fTimeOvers()
+                   Dim iReconnects As Integer = fReconnects()
+                   ' A plain file in its place: the folder cannot be made while it is there.
                    Directory.Delete(sDst2, True)
+                   File.WriteAllText(sDst2, "")
                    Assert.True(WaitFor(Function() Led(1) = LEDSTATUS_DISCONNECTED OrElse fTimeOvers() > iTimeOvers, 15), "disconnected")
+                   Assert.True(WaitFor(Function() fReconnects() > iReconnects, 5), "reconnect")
+                   ' The rebuilt watch without a watcher fails only after the test's time limit (10 s).
+                   iReconnects = fReconnects()
+                   WaitFor(Function() False, 5)
+                   Assert.InRange(fReconnects() - iReconnects, 0, 1)
+                   File.Delete(sDst2)
                    Assert.True(WaitFor(Function() Led(1) = LEDSTATUS_GREEN AndAlso Directory.Exists(sDst2), 30), "green again " & Led(1).ToString)
                    Assert.Equal(LEDSTATUS_GREEN, Led(0))
                End Sub)

@@ -16,6 +16,9 @@ Public Module Ui
                                  frm = New Form
                                  Dim h = frm.Handle
                                  evReady.Set()
+                                 ' An exception in the loop is printed instead of going to Mono's error dialog,
+                                 ' which hung the run when the runner's end aborted this thread while it painted.
+                                 AddHandler Application.ThreadException, Sub(sender, e) If TypeOf e.Exception IsNot ThreadAbortException Then Console.WriteLine(e.Exception)
                                  Application.Run()
                              End Sub) With {.IsBackground = True}
         th.SetApartmentState(ApartmentState.STA)

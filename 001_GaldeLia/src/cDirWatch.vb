@@ -38,6 +38,7 @@ Public Class cDirWatch
     Private m_sTestFileName As String = ""
     Private m_bAutoTest As Boolean = False
     Private m_dtNextTest As Date
+    Private m_dtAutoTestStart As Date
     Private ReadOnly m_adtTestSent() As Date
     Private ReadOnly m_abTestSeen() As Boolean
     Private ReadOnly m_abTestOk() As Boolean
@@ -97,6 +98,7 @@ Public Class cDirWatch
         If Len(m_sTestFileName) = 0 Then Exit Sub
         m_bAutoTest = True
         m_dtNextTest = Now
+        m_dtAutoTestStart = Now
     End Sub
 
     Private Function TestFilePath(ByVal i As Integer) As String
@@ -114,8 +116,8 @@ Public Class cDirWatch
 
     ''' <summary>
     ''' Sends a test file into each root and judges the answers: green once every root's event
-    ''' came in; disconnected (and evTestFileTimeOver) when a watcher is missing, the file cannot be
-    ''' written or its event stays away past the time limit.
+    ''' came in; disconnected (and evTestFileTimeOver) when the file cannot be written, or its event
+    ''' or a root's watcher stays away past the time limit.
     ''' </summary>
     Private Sub RunAutoTest()
         Dim bFailed As Boolean = False
@@ -132,7 +134,10 @@ Public Class cDirWatch
             ElseIf m_adtTestSent(i) <> Nothing AndAlso Now > m_adtTestSent(i).AddSeconds(cnstTestTimeOverSec) Then
                 bFailed = True
             End If
-            If m_afsw(i) Is Nothing Then bFailed = True : Continue For
+            If m_afsw(i) Is Nothing Then
+                If Now > m_dtAutoTestStart.AddSeconds(cnstTestTimeOverSec) Then bFailed = True
+                Continue For
+            End If
             If m_adtTestSent(i) = Nothing AndAlso Now >= m_dtNextTest Then
                 Try
                     File.WriteAllText(TestFilePath(i), DateAndTimeLib.DAT_GetCurrentTimeInDisplayFormat)

@@ -146,6 +146,7 @@ Friend Class ctlDirWatch
                 ' values keep their last reading.
                 Me.tbError.Text = CStr(lEno) & ": " & sErrMsg
                 Me.tbError.Visible = True
+                Me.tbError.BringToFront()
                 Me.pb.BackColor = System.Drawing.Color.Red
                 If lLastState <> 2 Then
                     lLastState = 2

@@ -19,14 +19,18 @@ Public Class frmDirWatch
         Text = " DirWatch"
         AutoScroll = True
         Width = 770 : Height = 200
-        AddHandler AccVbLib.AccVbLib.evLanguage, AddressOf LanguageHandler
     End Sub
 
     Private Sub cbInfo_Click(sender As Object, e As EventArgs) Handles cbInfo.Click
         AccVbLib.AccVbLib.AccVb_ShowAtMousePos(Me, -20, 20)
     End Sub
 
+    ''' <summary>
+    ''' Subscribed here, once module GaldeLia is made, the rows are relabelled after its own
+    ''' evLanguage handler has loaded the new language's texts.
+    ''' </summary>
     Private Sub Me_Load(sender As Object, e As EventArgs) Handles Me.Load
+        AddHandler AccVbLib.AccVbLib.evLanguage, AddressOf LanguageHandler
         m_oThresholds = New cSharedParamFile(Path.Combine(Path.GetDirectoryName(DynDir.PathCfgFilePath), cnstThresholdFileName))
     End Sub
 
