@@ -74,9 +74,18 @@ Public Class FileMoverTests
                    Dim iTimeOvers As Integer = fTimeOvers()
                    Dim iReconnects As Integer = fReconnects()
                    ' A plain file in its place: the folder cannot be made while it is there.
+                   Dim chbAutoReconnect As CheckBox = Ctl(Of CheckBox)("chbAutoReconnect")
+                   chbAutoReconnect.Checked = False
                    Directory.Delete(sDst2, True)
                    File.WriteAllText(sDst2, "")
                    Assert.True(WaitFor(Function() Led(1) = LEDSTATUS_DISCONNECTED OrElse fTimeOvers() > iTimeOvers, 15), "disconnected")
+                   ' Without AutoReconnect the LED stays disconnected and nothing is rebuilt.
+                   WaitFor(Function() False, 1)
+                   Dim eLed As ctlLed.LEDSTATUS = Led(1)
+                   Dim iReconnectsNow As Integer = fReconnects()
+                   chbAutoReconnect.Checked = True
+                   Assert.Equal(LEDSTATUS_DISCONNECTED, eLed)
+                   Assert.Equal(iReconnects, iReconnectsNow)
                    Assert.True(WaitFor(Function() fReconnects() > iReconnects, 5), "reconnect")
                    ' The rebuilt watch without a watcher fails only after the test's time limit (10 s).
                    iReconnects = fReconnects()

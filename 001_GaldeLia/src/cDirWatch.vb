@@ -144,6 +144,7 @@ Public Class cDirWatch
                     m_adtTestSent(i) = Now
                 Catch ex As Exception
                     LogMgr.LogMsg(Me, "Can not write test file '" & TestFilePath(i) & "': " & ex.Message, cLogMgr.eLogMsgType.Errors)
+                    m_abTestOk(i) = False
                     bFailed = True
                 End Try
             End If
