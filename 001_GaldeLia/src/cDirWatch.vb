@@ -38,7 +38,6 @@ Public Class cDirWatch
     Private m_sTestFileName As String = ""
     Private m_bAutoTest As Boolean = False
     Private m_dtNextTest As Date
-    Private m_dtAutoTestStart As Date
     Private ReadOnly m_adtTestSent() As Date
     Private ReadOnly m_abTestSeen() As Boolean
     Private ReadOnly m_abTestOk() As Boolean
@@ -98,7 +97,6 @@ Public Class cDirWatch
         If Len(m_sTestFileName) = 0 Then Exit Sub
         m_bAutoTest = True
         m_dtNextTest = Now
-        m_dtAutoTestStart = Now
     End Sub
 
     Private Function TestFilePath(ByVal i As Integer) As String
@@ -135,7 +133,8 @@ Public Class cDirWatch
                 bFailed = True
             End If
             If m_afsw(i) Is Nothing Then
-                If Now > m_dtAutoTestStart.AddSeconds(cnstTestTimeOverSec) Then bFailed = True
+                ' Counted as a test file sent whose event stays away.
+                If m_adtTestSent(i) = Nothing Then m_adtTestSent(i) = Now
                 Continue For
             End If
             If m_adtTestSent(i) = Nothing AndAlso Now >= m_dtNextTest Then
