@@ -37,6 +37,10 @@ Public Class ActiveFileTests
                    Assert.True(WaitFor(Function() o.FileContent = "from template" AndAlso File.Exists(sFile)))
                    o.FileContent = "changed"
                    Assert.True(WaitFor(Function() File.ReadAllText(sFile) = "changed"))
+                   ' Content set back before the next write replaces the content set first.
+                   o.FileContent = "superseded" : o.FileContent = "changed"
+                   WaitFor(Function() False, 1)
+                   Assert.Equal("changed", File.ReadAllText(sFile))
                    Assert.True(o.ResetToTemplate())
                    Assert.True(WaitFor(Function() o.FileContent = "from template" AndAlso File.ReadAllText(sFile) = "from template"))
                    o.MarkForDispose()
@@ -67,9 +71,15 @@ Public Class ActiveFileTests
                    Assert.True(WaitFor(Function() File.Exists(sFile) AndAlso File.ReadAllBytes(sFile).Length > 16))
                    Assert.DoesNotContain("secret", Text.Encoding.Default.GetString(File.ReadAllBytes(sFile)))
                    Assert.True(o.IsEncrypted)
+                   ' Content set just before a new key is kept and written with that key.
+                   Dim abyOld() As Byte = File.ReadAllBytes(sFile)
+                   o.FileContent = "newer text"
+                   o.SetEncryption("other key")
+                   Assert.Equal("newer text", o.FileContent)
+                   Assert.True(WaitFor(Function() Not File.ReadAllBytes(sFile).SequenceEqual(abyOld)))
                    o.MarkForDispose()
-                   Dim oAgain As New cActiveFileString(sFile, sKey:="the key")
-                   Assert.True(WaitFor(Function() oAgain.FileContent = "very secret text"))
+                   Dim oAgain As New cActiveFileString(sFile, sKey:="other key")
+                   Assert.True(WaitFor(Function() oAgain.FileContent = "newer text"))
                    oAgain.MarkForDispose()
                End Sub)
     End Sub

@@ -36,6 +36,15 @@ Public Class FileMoverTests
                    Next
                    Assert.True(WaitFor(Function() lb.Items.Count = 0))
                    Assert.True(WaitFor(Function() Monitor() <> sCopied, 3))
+                   ' A copy that fails for one destination (a plain file where its folder belongs)
+                   ' leaves the file in the source.
+                   File.WriteAllText(Path.Combine(sDst2, "blocked"), "")
+                   Directory.CreateDirectory(Path.Combine(sSrc, "blocked"))
+                   WaitFor(Function() False, 1)
+                   File.WriteAllText(Path.Combine(sSrc, "blocked", "kept.txt"), "3")
+                   Assert.True(WaitFor(Function() File.Exists(Path.Combine(sDst1, "blocked", "kept.txt"))))
+                   Assert.True(WaitFor(Function() lb.Items.Count = 0))
+                   Assert.Equal("3", File.ReadAllText(Path.Combine(sSrc, "blocked", "kept.txt")))
                End Sub)
     End Sub
 
@@ -47,6 +56,17 @@ Public Class FileMoverTests
                    Assert.Equal("before start", File.ReadAllText(Path.Combine(sDst1, "old", "pre.txt")))
                    Assert.Matches("^LastFileSync: \d{4}-\d\d-\d\d \d\d:\d\d:\d\d OK$", Ctl(Of Label)("labLastFileSync").Text)
                    Assert.Equal(LEDSTATUS_GREEN, Led(2))
+                   ' A source root that cannot be read shows its error instead of OK.
+                   Dim sPlain As String = Path.Combine(NewDir("F3"), "plain")
+                   File.WriteAllText(sPlain, "")
+                   Dim tbSrc As TextBox = Ctl(Of TextBox)("tbSrcPath")
+                   tbSrc.Text = sSrc & "|" & sPlain
+                   Ctl(Of CheckBox)("chbMoveFiles").Checked = True : Ctl(Of CheckBox)("chbSyncDirs").Checked = True
+                   Assert.True(WaitFor(Function() Led(2) = LEDSTATUS_DISCONNECTED))
+                   Assert.Contains(sPlain, Ctl(Of Label)("labLastFileSync").Text)
+                   tbSrc.Text = sSrc
+                   Ctl(Of CheckBox)("chbMoveFiles").Checked = True : Ctl(Of CheckBox)("chbSyncDirs").Checked = True
+                   Assert.True(WaitFor(Function() Led(2) = LEDSTATUS_GREEN))
                End Sub)
     End Sub
 

@@ -52,11 +52,14 @@ Public Class GaldeLiaTests
                    Assert.StartsWith("MultiFileAccess=1" & vbCrLf & "g7one=", DynDir.SetMultiFileAccess(1))
                    Assert.Equal(DynDir.GetDirPath(1) & "x\", DynDir.GetMulPath(1, "x\"))
                    DynDir.SetMultiFileAccess(2)
-                   ' A second run of the program takes the entries from the file, not its defaults.
-                   File.WriteAllText(DynDirHost.CfgFile, sCfg.Replace("g7one=dyn\one", "g7one=dyn\changed"))
+                   ' A second run of the program takes the entries from the file, not its defaults:
+                   ' the line for this machine and user, with a description, on the program's drive.
+                   Dim sChanged As String = NewDir("G7")
+                   File.WriteAllText(DynDirHost.CfgFile, sCfg.Replace("g7one=dyn\one", "[elsewhere.nobody]g7one=dyn\other" & vbCrLf &
+                                     "[" & Environment.MachineName & "." & Environment.UserName & "]g7one:First path=:\" & sChanged.Substring(1)))
                    Dim sOut As String = Program.RunSelf("dyndir")
                    File.WriteAllText(DynDirHost.CfgFile, sCfg)
-                   Assert.Contains("dyn\changed\", sOut)
+                   Assert.Contains(sChanged & "\", sOut)
                End Sub)
     End Sub
 

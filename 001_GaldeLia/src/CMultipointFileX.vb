@@ -310,9 +310,9 @@ Public Class cMultipointFileX
             Dim sEvt As String = AccVb_GetParam(sDescription, "evt", ";", "=")
             Select Case sEvt
                 Case "dfs"
-                    ' Only an absent or empty eno is treated as success here. When eno is present,
-                    ' its parsed value (even 0) is passed on together with the err text.
-                    If errorNo_s.Length = 0 Then
+                    ' An absent or zero eno is success. Any other value is passed on together with
+                    ' the err text.
+                    If errorNo = 0 Then
                         Dim sFileName As String = AccVb_GetParam(sDescription, "fil", ";", "=")
                         Dim UsrData As String = AccVb_GetParam(sDescription, "uda", ";", "=")
 
@@ -331,7 +331,7 @@ Public Class cMultipointFileX
                     End If
 
                 Case "dir"
-                    If errorNo_s.Length = 0 Then
+                    If errorNo = 0 Then
                         ' The file list arrives escaped inside the description and is de-escaped
                         ' before it is raised.
                         Dim sResult As String = AccVb_DeEscaping(AccVb_GetParam(sDescription, "lst", ";", "="))
@@ -346,7 +346,7 @@ Public Class cMultipointFileX
                     End If
 
                 Case "wri"
-                    If errorNo_s.Length = 0 Then
+                    If errorNo = 0 Then
                         Dim sFileName As String = AccVb_GetParam(sDescription, "fil", ";", "=")
                         Dim UsrData As String = AccVb_GetParam(sDescription, "uda", ";", "=")
                         RaiseEvent evMpfaWrite(sFileName, 0, Nothing, UsrData)
@@ -371,7 +371,7 @@ Public Class cMultipointFileX
                     End If
 
                 Case "rea"
-                    If errorNo_s.Length = 0 Then
+                    If errorNo = 0 Then
                         Dim sFileName As String = AccVb_GetParam(sDescription, "fil", ";", "=")
                         Dim UsrData As String = AccVb_GetParam(sDescription, "uda", ";", "=")
                         Dim hex_dhm_s As String = AccVb_GetParam(sDescription, "dhm", ";", "=")
@@ -433,7 +433,7 @@ Public Class cMultipointFileX
                     End If
 
                 Case "cpy"
-                    If errorNo_s.Length = 0 Then
+                    If errorNo = 0 Then
                         Dim sSrcPath As String = AccVb_GetParam(sDescription, "fil", ";", "=")
                         Dim sDstPath As String = AccVb_GetParam(sDescription, "dst", ";", "=")
                         Dim UsrData As String = AccVb_GetParam(sDescription, "uda", ";", "=")
@@ -449,7 +449,7 @@ Public Class cMultipointFileX
                     End If
 
                 Case "del"
-                    If errorNo_s.Length = 0 Then
+                    If errorNo = 0 Then
                         Dim sFileName As String = AccVb_GetParam(sDescription, "fil", ";", "=")
                         Dim UsrData As String = AccVb_GetParam(sDescription, "uda", ";", "=")
                         RaiseEvent evMpfaDelete(sFileName, 0, Nothing, UsrData)

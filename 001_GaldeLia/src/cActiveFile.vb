@@ -224,7 +224,9 @@ Public Class cActiveFile
       End If
     End Get
     Set(ByVal Value As Byte())
-      If Not AccVb_AreAllElementsEqual(m_abyFileContent, Value) Then
+      ' Compared with the pending content first, so setting the file's content back replaces a
+      ' pending change.
+      If Not AccVb_AreAllElementsEqual(FileContent, Value) Then
         m_bFileContentChanged = True
         If Value Is Nothing Then
           ' Nothing becomes an empty array, because Nothing in m_abyNewContent means "nothing
@@ -252,8 +254,9 @@ Public Class cActiveFile
   Public Function SetEncryption(Optional sKey As String = Nothing, Optional bForceEncryption As Boolean = False, Optional em As cEncryptOnDemand.eEncryptionMethod = Nothing) As Boolean
     cObjectMgr.DisposeObj(m_oEncryption)
     m_oEncryption = New cEncryptOnDemand(sKey, bForceEncryption, em)
-    ' Queues the current content again, so the next fast tick rewrites it with the new encryption.
-    m_abyNewContent = DirectCast(m_abyFileContent.Clone, Byte())
+    ' Queues the current content (a pending one first) again, so the next fast tick rewrites it
+    ' with the new encryption.
+    m_abyNewContent = DirectCast(FileContent.Clone, Byte())
     Return m_oEncryption.IsEncrypted
   End Function
   Public Function ResetToTemplate() As Boolean
@@ -441,7 +444,7 @@ Public Class cActiveFile
                   If Not AccVb_AreAllElementsEqual(m_aabyContent(k), m_aabyContent(i)) Then
                     LogMsg(" Sync file '" + m_asPathes(k) + "' with new file content from '" + sFilePath + "'", cLogMgr.eLogMsgType.FlowTracking)
                     m_ai64LastWriteRequest(k) = Now.ToUniversalTime.Ticks
-                    m_aabyContentToWrite(k) = DirectCast(aby.Clone, Byte())
+                    m_aabyContentToWrite(k) = DirectCast(m_aabyContent(i).Clone, Byte())
                     Call m_oMpf.WriteFile(m_asPathes(k), aby, Me.GetType.ToString + ".SyncFileContentFromNewFile")
                   End If
                 End If

@@ -77,9 +77,9 @@ Public Class cMultipointFileSync
                         System.Windows.Forms.Application.DoEvents()
                     Loop Until m_bReady
                     sError = AccVb_GetParam(m_sEventDescription, "eno", ";", "=")
-                    If Len(sError) Then
+                    If AccVb_String2Int32(sError) Then
                         ' eno 3 maps to SMA_NOACCESS, 5 to SMA_WRITEPROTECT, and any other value
-                        ' to SMA_FAILED with the err text. An absent eno means success.
+                        ' to SMA_FAILED with the err text. An absent or zero eno means success.
                         Select Case AccVb_String2Int32(sError)
                             Case 3
                                 Store = SMA_RETURNCODE.SMA_NOACCESS
@@ -147,7 +147,7 @@ Public Class cMultipointFileSync
                         System.Windows.Forms.Application.DoEvents()
                     Loop Until m_bReady
                     sError = AccVb_GetParam(m_sEventDescription, "eno", ";", "=")
-                    If Len(sError) Then
+                    If AccVb_String2Int32(sError) Then
                         ' Unlike Store and Delete, eno 5 is not mapped here and falls to
                         ' SMA_FAILED.
                         Select Case AccVb_String2Int32(sError)
@@ -231,7 +231,7 @@ Public Class cMultipointFileSync
                         System.Windows.Forms.Application.DoEvents()
                     Loop Until m_bReady
                     sError = AccVb_GetParam(m_sEventDescription, "eno", ";", "=")
-                    If Len(sError) Then
+                    If AccVb_String2Int32(sError) Then
                         Select Case AccVb_String2Int32(sError)
                             Case 3
                                 Delete = SMA_RETURNCODE.SMA_NOACCESS
@@ -288,12 +288,14 @@ Public Class cMultipointFileSync
                 ' wait.
                 If sEvent <> "997" Then
                     ' One reply is expected per location in the file name. With three locations
-                    ' the counter goes 3 to 2 to 1, and only the last reply is kept for the caller
-                    ' to read.
+                    ' the counter goes 3 to 2 to 1. The first error reply of the command is kept
+                    ' for the caller to read, else the last reply.
+                    Dim bErrKept As Boolean = InStr(1, m_sEventDescription, ";uda=" & CStr(m_i64CmdId) & "*") > 0
                     If m_i32TaskCtr > 1 Then
                         m_i32TaskCtr -= 1
+                        If Not bErrKept AndAlso AccVb_String2Int32(sEvent) Then m_sEventDescription = sDescription
                     Else
-                        m_sEventDescription = sDescription
+                        If Not bErrKept Then m_sEventDescription = sDescription
                         m_bReady = True
                     End If
                 End If

@@ -68,12 +68,12 @@ Public Class cSysFile
                     m_bIsAvailable = True
                     ' Check DLL minimum version (also up to "meta version"):
                     If AccVb_CheckModuleVersion(sVersionInfoBuffer, "AccSysFileDLL.dll", MINVER_SYSFILESRV_DLL, False, False, True) <> MODULECHECK.MODULECHECK_SUCCESSFUL Then
-                        SystemFileShutdown()
+                        Shutdown()
                         AccVb_CheckModuleVersion(sVersionInfoBuffer, "AccSysFileDLL.dll", MINVER_SYSFILESRV_DLL, True, True, True)
                     End If
                     ' Check SRV minimum version (also up to "meta version"):
                     If AccVb_CheckModuleVersion(sVersionInfoBuffer, "AccSysFileSRV.exe", MINVER_SYSFILESRV_EXE, False, False, True) <> MODULECHECK.MODULECHECK_SUCCESSFUL Then
-                        SystemFileShutdown()
+                        Shutdown()
                         AccVb_CheckModuleVersion(sVersionInfoBuffer, "AccSysFileSRV.exe", MINVER_SYSFILESRV_EXE, True, True, True)
                     End If
                     If m_bIsAvailable Then LogMgr.LogMsg("SYSFILE", "SysFileService (SFS) was initialised - versioninfo:" & vbNewLine & sVersionInfoBuffer, 1)

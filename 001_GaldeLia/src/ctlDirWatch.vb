@@ -266,7 +266,7 @@ Friend Class ctlDirWatch
                 ' starts at 132.
                 fPos = (fCapacity - fFree) / fCapacity * Me.pb.ClientRectangle.Width
                 If fPos >= 0 And fPos <= Me.pb.ClientRectangle.Width Then
-                    e.Graphics.FillRectangle(New SolidBrush(Color.Lime), CSng(fPos), 0, Me.pb.ClientRectangle.Width, Me.pb.ClientRectangle.Height)
+                    e.Graphics.FillRectangle(Brushes.Lime, CSng(fPos), 0, Me.pb.ClientRectangle.Width, Me.pb.ClientRectangle.Height)
                 End If
 
                 ' Uses the same scale as the drag mapping, so threshold 375 of 500 at width 176
@@ -276,7 +276,7 @@ Friend Class ctlDirWatch
                     ' Row lIdx spans 2*(5-lIdx)+1 pixels, from 11 at the top down to 1. This draws
                     ' a downward-pointing triangle centred on fPos.
                     For lIdx = 0 To 5
-                        e.Graphics.DrawLine(New Pen(Color.Blue), CSng(fPos - (5 - lIdx)), lIdx, CSng(fPos + (5 - lIdx) + 1), lIdx)
+                        e.Graphics.DrawLine(Pens.Blue, CSng(fPos - (5 - lIdx)), lIdx, CSng(fPos + (5 - lIdx) + 1), lIdx)
                     Next lIdx
                 End If
 

@@ -168,9 +168,14 @@ Public Class frmDynDir
                 lEqualSignIdx = InStr(sPath, "=")
                 If lEqualSignIdx Then
                     ' InStr is 1-based, so for "data=D:\x" it returns 5. Substring(0, 4) gives
-                    ' "data" and Mid(…, 6) gives "D:\x". The whole text before the first '=' is
-                    ' compared case-insensitively, and the first matching line wins.
+                    ' "data" and Mid(…, 6) gives "D:\x". The path id before the first '=' is
+                    ' compared case-insensitively, and the first matching line wins. A line with
+                    ' "[MACHINE.USER]" before the path id is for that machine and user only, and a
+                    ' ":Description" after the path id is not part of it.
                     Dim sTmpPathId As String = sPath.Substring(0, lEqualSignIdx - 1)
+                    Dim lBracketIdx As Integer = If(sTmpPathId.StartsWith("["), InStr(sTmpPathId, "]"), 0)
+                    If lBracketIdx AndAlso Mid(sTmpPathId, 2, lBracketIdx - 2).ToLower <> (Environment.MachineName & "." & Environment.UserName).ToLower Then Continue For
+                    sTmpPathId = Split(Mid(sTmpPathId, lBracketIdx + 1), ":")(0)
                     If sTmpPathId.ToLower = sPathId.ToLower Then
                         sPathDir = Mid(sPath, lEqualSignIdx + 1)
                         bFound = True
@@ -244,10 +249,13 @@ Public Class frmDynDir
                 Else
                     ' No drive letter is given:
                     If Len(sPath) > 1 Then
-                        ' UNC paths ("\\server\...") are kept. Other paths without a drive letter
-                        ' become relative to the installation directory. A one-character path is
-                        ' left unchanged because Substring(0, 2) needs two characters.
-                        If sPath.Substring(0, 2) <> "\\" Then
+                        ' UNC paths ("\\server\...") are kept. ":\..." takes the drive of the
+                        ' installation directory. Other paths without a drive letter become
+                        ' relative to the installation directory. A one-character path is left
+                        ' unchanged because Substring(0, 2) needs two characters.
+                        If sPath.Substring(0, 2) = ":\" Then
+                            sPath = Path.GetPathRoot(My.Application.Info.DirectoryPath) & sPath.Substring(2)
+                        ElseIf sPath.Substring(0, 2) <> "\\" Then
                             ' Path expression is not absolute: Prepend the default base path:
                             sPath = My.Application.Info.DirectoryPath & "\" & sPath
                         End If
@@ -514,11 +522,6 @@ Public Class frmDynDir
             Select Case sDriveLetter
                 ' Compared after UCase, so only a single letter A to Z is accepted.
                 Case "A" To "Z"
-                    ' Letters not yet connected are remembered so that RefreshNetUse can attach
-                    ' them again.
-                    If InStr(m_sbConnectedDriveLetters.ToString, sDriveLetter) = 0 Then
-                        m_sbUsedDriveLetters.Append(sDriveLetter)
-                    End If
                     Dim osDrive As New IO.DriveInfo(sDriveLetter)
                     With osDrive
                         If .IsReady Then 'seemst that DriveInfo.Ready is true also when the drive is not
@@ -536,6 +539,11 @@ Public Class frmDynDir
                                 Return False
                             End If
                         Else
+                            ' Letters not yet connected are remembered so that RefreshNetUse can
+                            ' attach them again.
+                            If InStr(m_sbConnectedDriveLetters.ToString, sDriveLetter) = 0 Then
+                                m_sbUsedDriveLetters.Append(sDriveLetter)
+                            End If
                             LogMgr.LogMsg(Me, "DynDir.CheckDrive(" & sDriveLetter & "): Drive is not ready",
                                           LOG_MSG_LEVEL.ERR)
                             Return False
@@ -598,9 +606,10 @@ Public Class frmDynDir
                 rtb.Text = " Connecting " & sDriveLetter & ":\ to '" & sUncPath & "' ..."
                 Me.Refresh()
                 If p.Start() Then
-                    ' Waits at most 30 seconds. After a timeout, the drive is checked anyway and
-                    ' the process is left running.
-                    p.WaitForExit(30000) 'timeout of 30 sec if window server can not be contacted!
+                    ' Waits at most 30 seconds. After a timeout, the process is ended and the drive
+                    ' is checked anyway.
+                    If Not p.WaitForExit(30000) Then p.Kill() 'timeout of 30 sec if window server can not be contacted!
+                    p.Dispose()
                     ' Success is decided by CheckDrive after the wait, not by the exit code of
                     ' net. On success CheckDrive also records the letter as connected.
                     If CheckDrive(sDriveLetter) Then

@@ -3,7 +3,7 @@ Imports AccVbLib
 
 ''' <summary>
 ''' Moves one file. It copies the file to every destination in the destination path, then deletes
-''' the source after the copy events are in. Each instance handles exactly one source file.
+''' the source once every copy has succeeded. Each instance handles exactly one source file.
 ''' </summary>
 Public Class cMoveFileAsync
     Inherits cAccVbClass
@@ -100,8 +100,8 @@ Public Class cMoveFileAsync
                 Me.m_iCpyTasks -= 1
                 ' The source is deleted only after the last destination has reported. Example:
                 ' with three destinations the counter goes 3, 2, 1, 0, and the delete starts on
-                ' the third successful copy.
-                If Me.m_iCpyTasks < 1 Then
+                ' the third successful copy. After a failed copy no delete starts.
+                If Me.m_iCpyTasks < 1 AndAlso Me.m_TaskStatus <> eTaskStatus.TS_Error Then
                     ' All copy tasks completed successfully.
                     Me.m_TaskStatus = eTaskStatus.TS_Delete
                     Me.m_bStatusChanged = True
@@ -112,16 +112,17 @@ Public Class cMoveFileAsync
             Else
                 ' Copy of file failed 
                 ' - Log the error
-                ' - Don't try to move the file again 
+                ' - Keep the file in the source path, so the next file sync moves it again
                 Me.m_iCpyTasks -= 1
                 Me.m_sError = sErrMsg & "@" & Me.m_TaskStatus.ToString & " after " & m_sLastMpfCmd
                 LogMgr.LogMsg(Me, "Error " & lEno & " in MpfaCopy(" & sFilePathSrc & " -> " & sFilePathDst & ") = " & Me.m_sError, LogMgr.eLogMsgType.LMT_Error)
-                ' Delete the file in the source path after the error
                 Me.m_TaskStatus = eTaskStatus.TS_Error
                 Me.m_bStatusChanged = True
-                ' Start the delete after a copy error
-                Me.m_sLastMpfCmd = "cMoveFileAsync.MPFA.DeleteFile(" & Me.m_sSrcPath & ", eno=" & lEno & ")"
-                Me.m_oMpfa.DeleteFile(Me.m_sSrcPath)
+            End If
+            If Me.m_iCpyTasks < 1 AndAlso Me.m_TaskStatus = eTaskStatus.TS_Error Then
+                ' The last copy event after a failed copy ends the move without a delete.
+                Me.m_TaskStatus = eTaskStatus.TS_Ready
+                Me.Dispose()
             End If
 
         End If
@@ -130,8 +131,8 @@ Public Class cMoveFileAsync
 
 
     ''' <summary>
-    ''' This is the last event of a move. The object disposes itself at the end whether the delete
-    ''' succeeded or failed.
+    ''' This is the last event of a move whose copies succeeded. The object disposes itself at the
+    ''' end whether the delete succeeded or failed.
     ''' </summary>
     Private Sub m_oMpfa_evMpfaDelete(sFilePath As String, lEno As Integer, sErrMsg As String, sUsrData As String) Handles m_oMpfa.evMpfaDelete
         If AccVb_AppStatus = APPSTATUS.ASRUNNING Then

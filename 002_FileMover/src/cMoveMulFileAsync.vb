@@ -13,6 +13,7 @@ Public Class cMoveMulFileAsync
     Private WithEvents m_bgw As BackgroundWorker
     Private m_sSrcPathes As String
     Private m_sDstPathes As String
+    Private m_sErr As String = ""
 
 #Region "Declarations"
     Private Class cFileMove
@@ -67,7 +68,9 @@ Public Class cMoveMulFileAsync
         If Len(Me.m_sSrcPathes) Then
             asSrcPathes = Split(Me.m_sSrcPathes, "|")
             For Each x In asSrcPathes
-                ' ToList reads the whole folder tree before any file is reported.
+                ' ToList reads the whole folder tree before any file is reported. A tree that can not
+                ' be read leaves the list at Nothing, so no list of an earlier root is used again.
+                oFilesList = Nothing
                 oFilesList = Directory.EnumerateFiles(x, "*", SearchOption.AllDirectories).ToList()
                 If oFilesList IsNot Nothing Then
                     For Each sFile In oFilesList
@@ -93,9 +96,9 @@ Public Class cMoveMulFileAsync
 
         Exit Sub
 ' After an error, execution resumes at the statement following the one that failed, so the walk
-' continues. The error text is read but not passed on.
+' continues. A folder tree that could not be read (the list is still Nothing) is kept for ErrText.
 ErrExit:
-        Dim sErrText As String = Information.Err.Description
+        If oFilesList Is Nothing Then Me.m_sErr &= x & ": " & Information.Err.Description & " "
 
         Resume Next
 
@@ -117,8 +120,18 @@ ErrExit:
         End If
     End Sub
 
+    ''' <summary>
+    ''' The errors of the walk, empty when every source folder was read.
+    ''' </summary>
+    Public ReadOnly Property ErrText As String
+        Get
+            Return Me.m_sErr
+        End Get
+    End Property
+
     Private Sub m_bgw_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles m_bgw.RunWorkerCompleted
         If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
+            If Len(Me.m_sErr) Then LogMgr.LogMsg(Me, "cMoveMulFileAsync(" & Me.m_sSrcPathes & "): " & Me.m_sErr, LogMgr.eLogMsgType.LMT_Error)
             ' Raised when the walk ends. Moves started from ProgressChanged may still be running.
             RaiseEvent evReady(Me)
         End If

@@ -359,8 +359,9 @@ Public Class frmMain
 	End Sub
 
 	Private Sub m_oMoveMulFileAsync_evReady(ByVal sender As cMoveMulFileAsync) Handles m_oMoveMulFileAsync.evReady
-		labLastFileSync.Text = "LastFileSync: " & DAT_GetCurrentTimeInDisplayFormat() & " OK"
-		LedArray.SetLedStat(STATUSLEDS.STATUSLED_FILE_SYNC, LEDSTATUS_GREEN, False)
+		' A source folder that could not be read shows its error instead of OK.
+		labLastFileSync.Text = "LastFileSync: " & DAT_GetCurrentTimeInDisplayFormat() & If(Len(sender.ErrText), " " & sender.ErrText, " OK")
+		LedArray.SetLedStat(STATUSLEDS.STATUSLED_FILE_SYNC, If(Len(sender.ErrText), LEDSTATUS_DISCONNECTED, LEDSTATUS_GREEN), False)
 		m_i64NextFileSync = DAT_GetCurrentSecond() + cnstSyncInterval
 	End Sub
 

@@ -20,7 +20,8 @@ Namespace Melnorel
         End Enum
 
         ''' <summary>
-        ''' A reply: "evt=cmd;fil=path[;dst=path][;eno=n;err=text][;fields];uda=user data".
+        ''' A reply: "evt=cmd;fil=path[;dst=path];eno=n[;err=text][;fields];uda=user data", with
+        ''' eno=0 on success.
         ''' </summary>
         Public Event MultipointFileEvent(ByVal sDescription As String, ByVal data As Object)
 
@@ -120,7 +121,7 @@ Namespace Melnorel
                     If sDst IsNot Nothing AndAlso sDst.Trim.Length = 0 Then Continue For
                     Dim sReply As String = "evt=" & sCmd & ";fil=" & sFil & If(sDst Is Nothing, "", ";dst=" & sDst)
                     Try
-                        sReply &= DoCommand(sCmd, LocalPath(sFil), sDst, dicFields, abyData)
+                        sReply &= ";eno=0" & DoCommand(sCmd, LocalPath(sFil), sDst, dicFields, abyData)
                     Catch ex As Exception
                         sReply &= ";eno=" & ErrorNumber(ex) & ";err=" & ex.Message.Replace(";", ",").Replace("=", ":").Replace("""", "'")
                     End Try
