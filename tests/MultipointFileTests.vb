@@ -107,8 +107,8 @@ Public Class MultipointFileTests
                    Assert.Equal("stored", sData)
                    Assert.Equal(cMultipointFileSync.SMA_RETURNCODE.SMA_OK, o.Delete(sFile))
                    Assert.False(File.Exists(sFile))
-                   ' An error at the first location is not hidden by a success at the last.
-                   Assert.Equal(cMultipointFileSync.SMA_RETURNCODE.SMA_NOACCESS, o.Store({1}, Path.Combine(sFile, "no", "x") & "|" & sFile & ".2"))
+                   ' An error at one location is not hidden by the successes before and after it.
+                   Assert.Equal(cMultipointFileSync.SMA_RETURNCODE.SMA_NOACCESS, o.Store({1}, sFile & ".1|" & Path.Combine(sFile, "no", "x") & "|" & sFile & ".2"))
                    Assert.True(File.Exists(sFile & ".2"))
                    Assert.Equal(cMultipointFileSync.SMA_RETURNCODE.SMA_FAILED, o.Load(sData, sFile))
                End Sub)

@@ -275,11 +275,12 @@ Public Class cMultipointFileSync
     Private Sub m_oMpfo_MpfEvent(ByVal sDescription As String, ByVal data As Object) Handles m_oMpfo.MultipointFileEvent
         Dim nPos As Integer
         ' Only replies tagged with the current command id count. The trailing "*" keeps id 1 from
-        ' matching a reply for id 11, so late replies to earlier commands are dropped.
+        ' matching a reply for id 11, so late replies to earlier commands are dropped. The reply
+        ' may start with its eno field, as in "eno=0;evt=wri;...".
         If InStr(1, sDescription, ";uda=" & CStr(m_i64CmdId) & "*") Then
-            nPos = InStr(1, sDescription, ";eno=")
+            nPos = InStr(1, ";" & sDescription, ";eno=")
             If nPos > 0 Then
-                Dim sEvent As String = Mid$(sDescription, nPos + 5)
+                Dim sEvent As String = Mid$(sDescription, nPos + 4)
                 nPos = InStr(1, sEvent, ";")
                 If nPos > 0 Then
                     sEvent = Left$(sEvent, nPos - 1)

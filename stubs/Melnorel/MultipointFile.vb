@@ -20,7 +20,7 @@ Namespace Melnorel
         End Enum
 
         ''' <summary>
-        ''' A reply: "evt=cmd;fil=path[;dst=path];eno=n[;err=text][;fields];uda=user data", with
+        ''' A reply: "eno=n;evt=cmd;fil=path[;dst=path][;err=text][;fields];uda=user data", with
         ''' eno=0 on success.
         ''' </summary>
         Public Event MultipointFileEvent(ByVal sDescription As String, ByVal data As Object)
@@ -120,12 +120,14 @@ Namespace Melnorel
                 For Each sDst As String In If(sCmd = "cpy", Split(sDstField, "|"), {Nothing})
                     If sDst IsNot Nothing AndAlso sDst.Trim.Length = 0 Then Continue For
                     Dim sReply As String = "evt=" & sCmd & ";fil=" & sFil & If(sDst Is Nothing, "", ";dst=" & sDst)
+                    Dim iEno As Integer = 0
                     Try
-                        sReply &= ";eno=0" & DoCommand(sCmd, LocalPath(sFil), sDst, dicFields, abyData)
+                        sReply &= DoCommand(sCmd, LocalPath(sFil), sDst, dicFields, abyData)
                     Catch ex As Exception
-                        sReply &= ";eno=" & ErrorNumber(ex) & ";err=" & ex.Message.Replace(";", ",").Replace("=", ":").Replace("""", "'")
+                        iEno = ErrorNumber(ex)
+                        sReply &= ";err=" & ex.Message.Replace(";", ",").Replace("=", ":").Replace("""", "'")
                     End Try
-                    Reply(sReply & ";uda=" & sUda)
+                    Reply("eno=" & iEno & ";" & sReply & ";uda=" & sUda)
                 Next
             Next
         End Sub
