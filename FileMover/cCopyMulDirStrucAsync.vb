@@ -45,16 +45,16 @@ Public Class cCopyMulDirStrucAsync
     End Sub
 
     Private Sub m_bgw_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles m_bgw.ProgressChanged
-        If AccVb_AppStatus <> APPSTATUS.ASRUNNING Then Exit Sub
+        If AccVb_AppStatus <> APPSTATUS.RUNNING Then Exit Sub
         If e.ProgressPercentage = 0 Then
-            LogMgr.LogMsg(Me, "cCopyMulDirStrucAsync(" & Me.m_sSrcPathes & "): " & CStr(e.UserState), LogMgr.eLogMsgType.LMT_Error)
+            LogMgr.LogMsg(Me, "cCopyMulDirStrucAsync(" & Me.m_sSrcPathes & "): " & CStr(e.UserState), cLogMgr.eLogMsgType.Errors)
         Else
             Dim oCreateDir As New cCreateMulDirAsync(CStr(e.UserState))
         End If
     End Sub
 
     Private Sub m_bgw_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles m_bgw.RunWorkerCompleted
-        If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
             RaiseEvent evReady(Me)
         End If
     End Sub

@@ -37,7 +37,7 @@ Public Class cCreateMulDirAsync
     End Sub
 
     Private Sub m_bgw_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles m_bgw.RunWorkerCompleted
-        If Len(Me.m_sErr) Then LogMgr.LogMsg(Me, "Can not create " & Me.m_sErr, LogMgr.eLogMsgType.LMT_Error)
+        If Len(Me.m_sErr) Then LogMgr.LogMsg(Me, "Can not create " & Me.m_sErr, cLogMgr.eLogMsgType.Errors)
         frmSystemMonitor.DirectoriesCreated(Me, Me.m_iCreated)
         Me.Dispose()
     End Sub

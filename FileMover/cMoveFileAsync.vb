@@ -92,7 +92,7 @@ Public Class cMoveFileAsync
     Private Sub m_oMpfa_evMpfaCopy(sFilePathSrc As String, sFilePathDst As String, lEno As Integer, sErrMsg As String, sUsrData As String) Handles m_oMpfa.evMpfaCopy
         ' Events that arrive while the application is not running are ignored, so they are neither
         ' counted nor acted on.
-        If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
             ' Count #####################################################
             frmSystemMonitor.FilesCopied(Me, 1)
             If lEno = 0 Then
@@ -115,7 +115,7 @@ Public Class cMoveFileAsync
                 ' - Keep the file in the source path, so the next file sync moves it again
                 Me.m_iCpyTasks -= 1
                 Me.m_sError = sErrMsg & "@" & Me.m_TaskStatus.ToString & " after " & m_sLastMpfCmd
-                LogMgr.LogMsg(Me, "Error " & lEno & " in MpfaCopy(" & sFilePathSrc & " -> " & sFilePathDst & ") = " & Me.m_sError, LogMgr.eLogMsgType.LMT_Error)
+                LogMgr.LogMsg(Me, "Error " & lEno & " in MpfaCopy(" & sFilePathSrc & " -> " & sFilePathDst & ") = " & Me.m_sError, cLogMgr.eLogMsgType.Errors)
                 Me.m_TaskStatus = eTaskStatus.TS_Error
                 Me.m_bStatusChanged = True
             End If
@@ -135,7 +135,7 @@ Public Class cMoveFileAsync
     ''' end whether the delete succeeded or failed.
     ''' </summary>
     Private Sub m_oMpfa_evMpfaDelete(sFilePath As String, lEno As Integer, sErrMsg As String, sUsrData As String) Handles m_oMpfa.evMpfaDelete
-        If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
             ' Count #####################################################
             frmSystemMonitor.FilesDeleted(Me, 1)
             If lEno = 0 Then
@@ -148,7 +148,7 @@ Public Class cMoveFileAsync
                 ' Delete of file failed 
                 ' =====================
                 Me.m_sError = sErrMsg & "@" & Me.m_TaskStatus.ToString & " after " & m_sLastMpfCmd
-                LogMgr.LogMsg(Me, "Error " & lEno & " in MpfaDelete(" & sFilePath & ") = " & Me.m_sError, LogMgr.eLogMsgType.LMT_Error)
+                LogMgr.LogMsg(Me, "Error " & lEno & " in MpfaDelete(" & sFilePath & ") = " & Me.m_sError, cLogMgr.eLogMsgType.Errors)
                 Me.m_TaskStatus = eTaskStatus.TS_Error
                 ' Flag that the file-move has been completed.
                 Me.m_TaskStatus = eTaskStatus.TS_Ready

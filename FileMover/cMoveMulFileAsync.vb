@@ -106,14 +106,14 @@ ErrExit:
 
     Private Sub m_bgw_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles m_bgw.ProgressChanged
         Dim o As cMoveMulFileAsync.cFileMove
-        If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
             o = TryCast(e.UserState, cMoveMulFileAsync.cFileMove)
             If o Is Nothing Then
-                LogMgr.LogMsg(Me, "cMoveMulFileAsync.m_bgw_ProgressChanged: e.UserState as cFileMove is nothing", LogMgr.eLogMsgType.LMT_Trace)
+                LogMgr.LogMsg(Me, "cMoveMulFileAsync.m_bgw_ProgressChanged: e.UserState as cFileMove is nothing", cLogMgr.eLogMsgType.FlowTracking)
             ElseIf Len(o.SrcPath) = 0 Then
-                LogMgr.LogMsg(Me, "cMoveMulFileAsync.m_bgw_ProgressChanged: o.SrcPath is empty", LogMgr.eLogMsgType.LMT_Trace)
+                LogMgr.LogMsg(Me, "cMoveMulFileAsync.m_bgw_ProgressChanged: o.SrcPath is empty", cLogMgr.eLogMsgType.FlowTracking)
             Else
-                LogMgr.LogMsg(Me, "MoveFileAsync(" & o.SrcPath & ", " & o.DstPath & ") by cMoveMulFileAsync(" & Me.m_sSrcPathes & ", " & Me.m_sDstPathes & ").m_bgw.ProgressChanged", LogMgr.eLogMsgType.LMT_Info)
+                LogMgr.LogMsg(Me, "MoveFileAsync(" & o.SrcPath & ", " & o.DstPath & ") by cMoveMulFileAsync(" & Me.m_sSrcPathes & ", " & Me.m_sDstPathes & ").m_bgw.ProgressChanged", cLogMgr.eLogMsgType.Info)
                 ' Created only when UserState is a cFileMove with a non-empty source path.
                 Dim oMoveFile As New cMoveFileAsync(o.SrcPath, o.DstPath)
             End If
@@ -130,8 +130,8 @@ ErrExit:
     End Property
 
     Private Sub m_bgw_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles m_bgw.RunWorkerCompleted
-        If AccVb_AppStatus = APPSTATUS.ASRUNNING Then
-            If Len(Me.m_sErr) Then LogMgr.LogMsg(Me, "cMoveMulFileAsync(" & Me.m_sSrcPathes & "): " & Me.m_sErr, LogMgr.eLogMsgType.LMT_Error)
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
+            If Len(Me.m_sErr) Then LogMgr.LogMsg(Me, "cMoveMulFileAsync(" & Me.m_sSrcPathes & "): " & Me.m_sErr, cLogMgr.eLogMsgType.Errors)
             ' Raised when the walk ends. Moves started from ProgressChanged may still be running.
             RaiseEvent evReady(Me)
         End If

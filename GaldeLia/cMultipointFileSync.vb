@@ -47,7 +47,7 @@ Public Class cMultipointFileSync
 
         ' Commands are only sent while the application is running. During start or shutdown the
         ' call returns SMA_APPNOTRUNNING at once.
-        If AccVb_AppStatus = APPSTATUS.ACV_APPRUN Then
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
             ' DoEvents in the wait loop can run other handlers that call Store, Load or Delete
             ' again. This flag makes those calls return SMA_BUSY instead of replacing the command
             ' id and counter of the pending call.
@@ -125,7 +125,7 @@ Public Class cMultipointFileSync
         Dim sCmd As String = ""
         Dim sError As String = ""
         Dim sHmem As String = ""
-        If AccVb_AppStatus = APPSTATUS.ACV_APPRUN Then
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
             If m_bBusy Then
                 Load = SMA_RETURNCODE.SMA_BUSY
                 If bErrMsg Then
@@ -212,7 +212,7 @@ Public Class cMultipointFileSync
     Public Function Delete(ByVal sFileName As String, Optional ByVal bErrMsg As Boolean = False) As SMA_RETURNCODE
         Dim sCmd As String = ""
         Dim sError As String = ""
-        If AccVb_AppStatus = APPSTATUS.ACV_APPRUN Then
+        If AccVb_AppStatus = APPSTATUS.RUNNING Then
             If m_bBusy Then
                 Delete = SMA_RETURNCODE.SMA_BUSY
                 If bErrMsg Then

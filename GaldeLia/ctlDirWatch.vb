@@ -120,7 +120,7 @@ Friend Class ctlDirWatch
                     Me.pb.BackColor = System.Drawing.Color.Red
                     If lLastState <> 1 Then
                         lLastState = 1
-                        AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_1_ERROR, _
+                        AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_ERR, _
                             f_oMultiLang.GetText(3, "Dateipfadüberwachung, konfiguriert in der Datei '%0'", DynDir.PathCfgFilePath), _
                             f_oMultiLang.GetText(4, "Unter '%0'\nsind nur noch %1 GByte frei.", Me.tbPath.Text, Me.tbFreeMem.Text), _
                             f_oMultiLang.GetText(7, "Bitte räumen Sie den Datenträger auf, damit wieder genügend Kapazität verfügbar ist"), _
@@ -130,7 +130,7 @@ Friend Class ctlDirWatch
                     Me.pb.BackColor = System.Drawing.Color.Yellow
                     If lLastState <> 0 Then
                         lLastState = 0
-                        AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_3_FULL, _
+                        AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_INFO, _
                             f_oMultiLang.GetText(3, "Dateipfadüberwachung, konfiguriert in der Datei '%0'", DynDir.PathCfgFilePath), _
                             f_oMultiLang.GetText(6, "Die gemeldete Störung bei dem Dateipfad '%0' besteht nicht mehr", Me.tbPath.Text), _
                             , , , "DirWatch" & Me.tbPath.Text, MSG_ACCEPTSTAT.ACCEPTSTAT_AUTO)
@@ -150,7 +150,7 @@ Friend Class ctlDirWatch
                 Me.pb.BackColor = System.Drawing.Color.Red
                 If lLastState <> 2 Then
                     lLastState = 2
-                    AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_1_ERROR, _
+                    AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_ERR, _
                         f_oMultiLang.GetText(3, "Dateipfadüberwachung, konfiguriert in der Datei '%0'", DynDir.PathCfgFilePath), _
                         f_oMultiLang.GetText(8, "Der Dateipfad '%0'\n ist zur Zeit nicht erreichbar.", Me.tbPath.Text), _
                         f_oMultiLang.GetText(10, "Bitte benachrichtigen Sie ihren Systembetreuer, damit die Störung behoben wird"), _

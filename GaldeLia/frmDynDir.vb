@@ -217,7 +217,7 @@ Public Class frmDynDir
             Catch ex As Exception
                 ' A write failure is only reported. Path processing continues with the default
                 ' directory.
-                AccVb_Msg(Me, MSGLEVEL.D, cnstDdm, "Can not create or open file '" &
+                AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_ERR, cnstDdm, "Can not create or open file '" &
                       m_sPathCfgFilePath & "'. " & ex.Message)
             End Try
         End If
@@ -293,7 +293,7 @@ Public Class frmDynDir
                 End Try
                 ' give a warning with hints if path contains white spaces
                 If InStr(sPath, " ") Then
-                    AccVb_Msg(Me, MSGLEVEL.C, cnstDdm, "WARNING:" & vbLf & vbLf &
+                    AccVb_Msg(Me, MSGLEVEL.MSGLEVEL_WARNING, cnstDdm, "WARNING:" & vbLf & vbLf &
                              "Please avoid any white spaces in path expressions like" & vbLf & vbLf &
                              "   '" & sPath & "'" & vbLf & vbLf & "With such pathes malfunction " &
                              "of this software is possible!")

@@ -25,15 +25,11 @@ Namespace AccVbLib
         ''' </summary>
         Public Enum MSGLEVEL
             MSGLEVEL_INFO = 0
-            MSGLEVEL_3_FULL = 0
             DEBUG_MSG = 0
             MSGLEVEL_WARNING = 1
-            C = 1
             MSGLEVEL_WARNINGNORETRY = 2
             MSGLEVEL_ERR = 3
-            MSGLEVEL_1_ERROR = 3
             ERROR_SYSTEM = 3
-            D = 3
             MSGLEVEL_ERRNORETRY = 4
             MSGLEVEL_CRITICAL = 4
             CRITICAL_ERROR = 4
@@ -51,8 +47,6 @@ Namespace AccVbLib
         Public Enum APPSTATUS
             APPSTATUS_STARTING = 0
             RUNNING = 1
-            ASRUNNING = 1
-            ACV_APPRUN = 1
             APPSTATUS_FORM_UNLOAD = 2
             APPSTATUS_SHUTDOWN = 3
         End Enum

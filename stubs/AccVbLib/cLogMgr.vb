@@ -16,17 +16,14 @@ Namespace AccVbLib
     Public Class cLogMgr
 
         ''' <summary>
-        ''' The numeric log types; the callers' several spellings are aliases.
+        ''' The numeric log types.
         ''' </summary>
         Public Enum eLogMsgType
             Always = 0
             FlowTracking = 1
-            LMT_Trace = 1
             Warnings = 2
             Errors = 3
-            LMT_Error = 3
             Info = 4
-            LMT_Info = 4
             Verbose = 5
             Detailed = 7
             Fatal = 17
