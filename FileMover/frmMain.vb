@@ -88,11 +88,11 @@ Public Class frmMain
 		e.bProcessed = True
 		Select Case e.eMsgLevel
 			Case MSGLEVEL.MSGLEVEL_ERR, MSGLEVEL.MSGLEVEL_ERRNORETRY
-				LogMgr.LogMsg(Me, sMsg & vbCrLf & e.sMsg & vbCrLf & e.sAction, 3)
+				LogMgr.LogMsg(Me, sMsg & vbCrLf & e.sMsg & vbCrLf & e.sAction, cLogMgr.eLogMsgType.Errors)
 			Case MSGLEVEL.MSGLEVEL_WARNING, MSGLEVEL.MSGLEVEL_WARNINGNORETRY
-				LogMgr.LogMsg(Me, sMsg & vbCrLf & e.sMsg & vbCrLf & e.sAction, 2)
+				LogMgr.LogMsg(Me, sMsg & vbCrLf & e.sMsg & vbCrLf & e.sAction, cLogMgr.eLogMsgType.Warnings)
 			Case Else ' Information, Auskunft
-				LogMgr.LogMsg(Me, sMsg & vbCrLf & e.sMsg & vbCrLf & e.sAction, 4)
+				LogMgr.LogMsg(Me, sMsg & vbCrLf & e.sMsg & vbCrLf & e.sAction, cLogMgr.eLogMsgType.Info)
 		End Select
 		' Plain warnings are only logged. Warnings without retry and all errors also write an
 		' alarm file.
@@ -136,13 +136,13 @@ Public Class frmMain
 	 e As FormClosedEventArgs) Handles MyBase.FormClosed
 		If AccVb_AppStatus() <> APPSTATUS.APPSTATUS_FORM_UNLOAD Then
 			LogMgr.LogMsg(Me, "Main_FormClosed " &
-				Application.ProductName, 1)
+				Application.ProductName, cLogMgr.eLogMsgType.FlowTracking)
 		End If
 		AccVb_Terminate("Main form closed")
 	End Sub
 
 	Private Sub TerminateHandler(ByVal sCause As String)
-		LogMgr.LogMsg(Me, "Terminating " & Application.ProductName & " cause " & sCause, 1)
+		LogMgr.LogMsg(Me, "Terminating " & Application.ProductName & " cause " & sCause, cLogMgr.eLogMsgType.FlowTracking)
 		Call GaldeLia.cMultipointFileX.MPF_Shutdown()
 		frmLogWin.Close()
 		Me.Close()
@@ -238,7 +238,7 @@ Public Class frmMain
 		If m_bReconnect Then
 			m_bReconnect = False
 			cbReconnect.BackColor = System.Drawing.SystemColors.ButtonFace
-			LogMgr.LogMsg(Me, "Reconnect starts...", 1)
+			LogMgr.LogMsg(Me, "Reconnect starts...", cLogMgr.eLogMsgType.FlowTracking)
 			' Emptying the remembered paths makes the blocks below rebuild both watchers on this
 			' same tick.
 			sLastSrcDirPath = ""
@@ -348,7 +348,7 @@ Public Class frmMain
 				"PhysUsed=" & i64PhysTotal - i64PhysFree & "MB" & vbCrLf &
 				"PageAvail = " & i64PageFileFree & "MB" & vbCrLf &
 				"PageUsed=" & i64PageFileTotal - i64PageFileFree & "MB" & vbCrLf &
-				sQueueInfo, 1)
+				sQueueInfo, cLogMgr.eLogMsgType.FlowTracking)
 		End If
 	End Sub
 
@@ -366,7 +366,7 @@ Public Class frmMain
 	End Sub
 
 	Private Sub m_oDirWatchSrc_evFileEvent(ByVal sPathes As String, ByVal eFET As FileEventType) Handles m_oDirWatchSrc.evFileEvent
-		LogMgr.LogMsg(Me, "SrcFileEvent(" & sPathes & ") = " & eFET.ToString(), 1)
+		LogMgr.LogMsg(Me, "SrcFileEvent(" & sPathes & ") = " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
 		If eFET = FileEventType.Error_BufferOverflow Then Exit Sub
 		If Len(labDst.Text) = 0 Then Exit Sub
 
@@ -394,7 +394,7 @@ Public Class frmMain
 			End If
 		Next
 		Dim sDst As String = GaldeLia.cMultipointFileX.ValidateMultipleFilePath(labDst.Text, sSubPath & "*")
-		LogMgr.LogMsg(Me, "MoveFileAsync(" & sPathes & ", " & sDst & ") by frmMain.m_oDirWatchSrc_evFileEvent " & eFET.ToString(), 1)
+		LogMgr.LogMsg(Me, "MoveFileAsync(" & sPathes & ", " & sDst & ") by frmMain.m_oDirWatchSrc_evFileEvent " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
 
 		Dim oMPA As New cMoveFileAsync(sPathes, sDst)
 		' The task stays listed until Timer1 sees TS_Ready.
@@ -402,7 +402,7 @@ Public Class frmMain
 	End Sub
 
 	Private Sub m_oDirWatchSrc_evTestFileTimeOver() Handles m_oDirWatchSrc.evTestFileTimeOver
-		LogMgr.LogMsg(Me, "m_oDirWatchSrc_evTestFileTimeOver", 2)
+		LogMgr.LogMsg(Me, "m_oDirWatchSrc_evTestFileTimeOver", cLogMgr.eLogMsgType.Warnings)
 	End Sub
 
 	Private Sub m_oDirWatchDst_evWatchStarted(ByVal sPathes As String, ByVal sErr As String) Handles m_oDirWatchDst.evWatchStarted
@@ -417,7 +417,7 @@ Public Class frmMain
 	End Sub
 
 	Private Sub m_oDirWatchDst_evFileEvent(ByVal sPathes As String, ByVal eFET As FileEventType) Handles m_oDirWatchDst.evFileEvent
-		LogMgr.LogMsg(Me, "DstFileEvent(" & sPathes & ") = " & eFET.ToString(), 1)
+		LogMgr.LogMsg(Me, "DstFileEvent(" & sPathes & ") = " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
 		' The trailing backslash makes GetDirectoryName return the new folder itself. Example:
 		' "D:\Out\new" becomes "D:\Out\new\" and then "D:\Out\new", and with root "D:\Out" the
 		' subpath is "\new\".
@@ -444,7 +444,7 @@ Public Class frmMain
 	End Sub
 
 	Private Sub m_oDirWatchDst_evTestFileTimeOver() Handles m_oDirWatchDst.evTestFileTimeOver
-		LogMgr.LogMsg(Me, "m_oDirWatchDst_evTestFileTimeOver", 2)
+		LogMgr.LogMsg(Me, "m_oDirWatchDst_evTestFileTimeOver", cLogMgr.eLogMsgType.Warnings)
 	End Sub
 
 	Private Sub tbRoutineCallIntervalMin_TextChanged(
@@ -454,7 +454,7 @@ Public Class frmMain
 	End Sub
 
 	Private Sub StartFileSync()
-		LogMgr.LogMsg(Me, "StartFileSync '" & labSrc.Text & "' --> '" & labDst.Text & "'", 1)
+		LogMgr.LogMsg(Me, "StartFileSync '" & labSrc.Text & "' --> '" & labDst.Text & "'", cLogMgr.eLogMsgType.FlowTracking)
 		' Cleared while the run is busy so the timer cannot start a second one; evReady sets the
 		' next time.
 		m_i64NextFileSync = Nothing
@@ -466,7 +466,7 @@ Public Class frmMain
 	End Sub
 
 	Private Sub StartDirSync()
-		LogMgr.LogMsg(Me, "StartDirSync '" & labDst.Text & "' --> '" & labSrc.Text & "'", 1)
+		LogMgr.LogMsg(Me, "StartDirSync '" & labDst.Text & "' --> '" & labSrc.Text & "'", cLogMgr.eLogMsgType.FlowTracking)
 		m_i64NextDirSync = Nothing
 		labLastDirSync.Text = "DirSync: busy..."
 		LedArray.SetLedStat(STATUSLEDS.STATUSLED_DIR_SYNC, LEDSTATUS_YELLOW, False)
@@ -478,11 +478,10 @@ Public Class frmMain
 		Static iLastSec As Long = 0
 		Static iCrntRoutineCallIntervallSec As Integer = 0
 
-		' Ticks count 100 ns, so 10,000,000 ticks make one second. A 60 s interval is 600,000,000
-		' ticks. A changed interval writes a file at once, and the first call always writes
-		' because iLastSec starts at 0.
+		' A changed interval writes a file at once, and the first call always writes because
+		' iLastSec starts at 0.
 		If iCrntRoutineCallIntervallSec <> m_iRoutineCallIntervallSec OrElse
-		 Now.Ticks >= iLastSec + 10000000L * m_iRoutineCallIntervallSec Then
+		 Now.Ticks >= iLastSec + TimeSpan.TicksPerSecond * m_iRoutineCallIntervallSec Then
 			iCrntRoutineCallIntervallSec = m_iRoutineCallIntervallSec
 			AccVb_CreateRoutineCallFile(
 			 tbTargetDirForStatusMsgFiles.Text, "RoutineCall von " & Text, m_iRoutineCallIntervallSec)

@@ -20,7 +20,7 @@ Public Class cActiveFile
   Private Const cnstTryReadAgainAfterErrorDelay As Long = 17000000
   Private Const cnstTryWriteAgainAfterErrorDelay As Long = 52000000
   Private Const cnstMaxWriteRetries As Integer = 10
-  Private Const cnstWaitForEvents As Long = 10000000
+  Private Const cnstWaitForEvents As Long = TimeSpan.TicksPerSecond
 
   ''' <summary>
   ''' User-data tag that marks template reset reads in evMpfaRead.
@@ -147,10 +147,8 @@ Public Class cActiveFile
 
       Call CreateMissingFileWatcherInstances()
 
-      TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.AccVbLibFast, 0)
-      ' The slow timer is subscribed under the value of cnstMaxWriteRetries. evTimer matches the
-      ' same constant, so both must change together.
-      TimerMgr.Subscribe(Me, cnstMaxWriteRetries, 0)
+      TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.AccVbLibFast, frmTimerMgr.eTimerEventsDependingOnAppStatus.tmrEvIndependentOfAppStatus)
+      TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TT_SLOW, frmTimerMgr.eTimerEventsDependingOnAppStatus.tmrEvIndependentOfAppStatus)
       ActiveFileMgr.Subscribe(Me)
     End If
 
@@ -322,7 +320,7 @@ Public Class cActiveFile
     Select Case eTimerType
       Case frmTimerMgr.TIMER_TYPE.AccVbLibFast
         Call TimerHandlerFast()
-      Case cnstMaxWriteRetries
+      Case frmTimerMgr.TIMER_TYPE.TT_SLOW
         Call TimerHandlerSlow()
     End Select
   End Sub

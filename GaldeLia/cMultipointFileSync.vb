@@ -67,9 +67,9 @@ Public Class cMultipointFileSync
                 ' Cleared before sending, so a stale flag from the last call cannot end the wait
                 ' early.
                 m_bReady = False
-                ' A result other than 1 means the command was refused. No reply is awaited and
-                ' SMA_CMDERR is returned.
-                If CInt(m_oMpfo.SendCommand(sCmd, abyData)) = 1 Then
+                ' A result other than MPFS_Ok means the command was refused. No reply is awaited
+                ' and SMA_CMDERR is returned.
+                If m_oMpfo.SendCommand(sCmd, abyData) = MultipointFile.MPF_STATUS.MPFS_Ok Then
                     ' Pumps the message queue so the reply event can be raised on this thread. The
                     ' call returns only after a matching final reply arrives, with no time limit.
                     Do
@@ -141,7 +141,7 @@ Public Class cMultipointFileSync
                 m_i32TaskCtr = AccVb_SeparatedStringsCnt(sFileName)
                 m_bReady = False
                 ' A read sends no data; the content comes back through the reply's memory handle.
-                If CInt(m_oMpfo.SendCommand(sCmd, Nothing)) = 1 Then
+                If m_oMpfo.SendCommand(sCmd, Nothing) = MultipointFile.MPF_STATUS.MPFS_Ok Then
                     Do
                         Win32.Sleep(0)
                         System.Windows.Forms.Application.DoEvents()
@@ -225,7 +225,7 @@ Public Class cMultipointFileSync
                 m_i32TaskCtr = AccVb_SeparatedStringsCnt(sFileName)
                 m_bReady = False
                 ' A delete sends no data, hence the zero pointer and length.
-                If CInt(m_oMpfo.SendCommand(sCmd, IntPtr.Zero, 0)) = 1 Then
+                If m_oMpfo.SendCommand(sCmd, IntPtr.Zero, 0) = MultipointFile.MPF_STATUS.MPFS_Ok Then
                     Do
                         Win32.Sleep(0)
                         System.Windows.Forms.Application.DoEvents()

@@ -46,7 +46,7 @@ Public Class cSharedParamFile
     Private Sub Me_evDispose() Handles Me.evDispose
         TimerMgr.Unsubscribe(Me, TIMER_TYPE.ttLocalTimer)
         If Len(m_oNewParamsFromMe.sList) Then
-            LogMsg(".Dispose was called while params were not saved:" & vbNewLine & m_oNewParamsFromMe.sList, 2)
+            LogMsg(".Dispose was called while params were not saved:" & vbNewLine & m_oNewParamsFromMe.sList, cLogMgr.eLogMsgType.Warnings)
         End If
         If Not (m_afs Is Nothing) Then
             m_afs.MarkForDispose()
@@ -187,7 +187,7 @@ Public Class cSharedParamFile
 
     Private Sub StoreLocalParams()
         If IsDisposed() Then
-            LogMsg(".StoreLocalParams was called while Me was disposed", 3)
+            LogMsg(".StoreLocalParams was called while Me was disposed", cLogMgr.eLogMsgType.Errors)
             Exit Sub
         End If
         'Item 1158 File not written

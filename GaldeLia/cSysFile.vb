@@ -62,7 +62,7 @@ Public Class cSysFile
             sVersionInfoBuffer = AccVb_ConvertCStringToVBString(sVersionInfoBuffer)
 
             ' Every nonzero return is logged before the matching message is shown.
-            If iRet <> 0 Then LogMgr.LogMsg("SYSFILE", "cSysFileDll.New - SystemFileInit() returns " & iRet, 3)
+            If iRet <> 0 Then LogMgr.LogMsg("SYSFILE", "cSysFileDll.New - SystemFileInit() returns " & iRet, cLogMgr.eLogMsgType.Errors)
             Select Case iRet
                 Case 0  ' S_OK
                     m_bIsAvailable = True
@@ -76,7 +76,7 @@ Public Class cSysFile
                         Shutdown()
                         AccVb_CheckModuleVersion(sVersionInfoBuffer, "AccSysFileSRV.exe", MINVER_SYSFILESRV_EXE, True, True, True)
                     End If
-                    If m_bIsAvailable Then LogMgr.LogMsg("SYSFILE", "SysFileService (SFS) was initialised - versioninfo:" & vbNewLine & sVersionInfoBuffer, 1)
+                    If m_bIsAvailable Then LogMgr.LogMsg("SYSFILE", "SysFileService (SFS) was initialised - versioninfo:" & vbNewLine & sVersionInfoBuffer, cLogMgr.eLogMsgType.FlowTracking)
                 Case 1  ' S_FALSE - senseless part of the code..
                     AccVb_Msg(Nothing, MSGLEVEL.MSGLEVEL_CRITICAL Or MSGLEVEL.MSGLEVEL_CUSTOM, f_oMultiLang.GetText(59, "Initialisation SysFileService"), f_oMultiLang.GetText(60, "Ungültige Authentifizierung bei der AccSysFileDLL.dll."), "?", Nothing, "", "", MSG_ACCEPTSTAT.MSG_ACCEPTSTAT_OK, True, True)
                 Case 2

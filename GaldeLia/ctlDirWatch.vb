@@ -283,7 +283,7 @@ Friend Class ctlDirWatch
             End If
 
         Catch ex As Exception
-            AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "Exception in ctlDirWatch.pb_Paint(): " & ex.ToString, 3)
+            AccVbLib.AccVbLib.LogMgr.LogMsg(Me, "Exception in ctlDirWatch.pb_Paint(): " & ex.ToString, cLogMgr.eLogMsgType.Errors)
 
         End Try
 

@@ -34,9 +34,7 @@ Partial Public Class frmActiveFileMgr
         ' this once the list is empty.
         looTerminators.Add(Me)
 
-        ' One tick is 100 ns, so the seconds are multiplied by 10,000,000. The default "30" gives
-        ' 300,000,000 ticks.
-        m_i64TcDisplayFrm = Now.Ticks + AccVb_String2Int64(AccVb_CmdLineArgs.GetValue("DisplayFileMgrSec", "30")) * 10000000L
+        m_i64TcDisplayFrm = Now.Ticks + AccVb_String2Int64(AccVb_CmdLineArgs.GetValue("DisplayFileMgrSec", "30")) * TimeSpan.TicksPerSecond
 
         ' Polls every 100 ms during shutdown. The countdown below relies on this interval.
         Timer1.Interval = 100

@@ -10,9 +10,6 @@ Namespace AccVbLib
             TT_EVERY_SECOND = 1
             ttLocalTimer = 2
             TMR_TYPE_30_SECS = 3
-            ''' <summary>
-            ''' The slow tick; cActiveFile subscribes it by its number.
-            ''' </summary>
             TT_SLOW = 10
         End Enum
 
