@@ -29,13 +29,13 @@ Public Class cCopyMulDirStrucAsync
 
     Private Sub m_bgw_DoWork(sender As Object, e As DoWorkEventArgs) Handles m_bgw.DoWork
         If Len(Me.m_sSrcPathes) = 0 Then Exit Sub
-        For Each x As String In Split(Me.m_sSrcPathes, "|")
+        For Each sSrcRoot As String In Split(Me.m_sSrcPathes, "|")
             Try
-                For Each sDir As String In Directory.EnumerateDirectories(x, "*", SearchOption.AllDirectories).ToList()
-                    ' Example: x = "D:\Out" and folder "D:\Out\a\b" give "\a\b\" below every
+                For Each sDir As String In Directory.EnumerateDirectories(sSrcRoot, "*", SearchOption.AllDirectories).ToList()
+                    ' Example: sSrcRoot = "D:\Out" and folder "D:\Out\a\b" give "\a\b\" below every
                     ' destination root.
-                    If sDir.StartsWith(x) Then
-                        Me.m_bgw.ReportProgress(1, cMultipointFileX.ValidateMultipleFilePath(Me.m_sDstPathes, sDir.Substring(Len(x)) & "\"))
+                    If sDir.StartsWith(sSrcRoot) Then
+                        Me.m_bgw.ReportProgress(1, cMultipointFileX.ValidateMultipleFilePath(Me.m_sDstPathes, sDir.Substring(Len(sSrcRoot)) & "\"))
                     End If
                 Next
             Catch ex As Exception

@@ -58,7 +58,7 @@ Public Class cMoveMulFileAsync
 
     Private Sub m_bgw_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles m_bgw.DoWork
         Dim asSrcPathes() As String
-        Dim x As String
+        Dim sSrcRoot As String
         Dim oFilesList As List(Of String)
         Dim sFile As String
         Dim sFileRelPath As String
@@ -67,23 +67,23 @@ Public Class cMoveMulFileAsync
         ' completes at once.
         If Len(Me.m_sSrcPathes) Then
             asSrcPathes = Split(Me.m_sSrcPathes, "|")
-            For Each x In asSrcPathes
+            For Each sSrcRoot In asSrcPathes
                 ' ToList reads the whole folder tree before any file is reported. A tree that can not
                 ' be read leaves the list at Nothing, so no list of an earlier root is used again.
                 oFilesList = Nothing
-                oFilesList = Directory.EnumerateFiles(x, "*", SearchOption.AllDirectories).ToList()
+                oFilesList = Directory.EnumerateFiles(sSrcRoot, "*", SearchOption.AllDirectories).ToList()
                 If oFilesList IsNot Nothing Then
                     For Each sFile In oFilesList
                         sFileRelPath = ""
                         If Len(sFile) Then
                             ' Get the path of the file excluding filename
-                            If sFile.StartsWith(x) Then
-                                ' Get the relative path of the file and remove the <x> from it.
+                            If sFile.StartsWith(sSrcRoot) Then
+                                ' Get the relative path of the file and remove sSrcRoot from it.
                                 ' With this technique errors caused my mixed lower and upper characters like accvblib and accvbLIb are eliminated
-                                sFileRelPath = Path.GetDirectoryName(sFile).Substring(Len(x))
-                                ' Example: x = "C:\In" and file "C:\In\a\b.txt" give "\a" and the
+                                sFileRelPath = Path.GetDirectoryName(sFile).Substring(Len(sSrcRoot))
+                                ' Example: sSrcRoot = "C:\In" and file "C:\In\a\b.txt" give "\a" and the
                                 ' pattern "\a\*", and a file directly in C:\In gives "\*". Only
-                                ' files whose path begins with x exactly as written are queued.
+                                ' files whose path begins with sSrcRoot exactly as written are queued.
                                 ' Each file is handed to ProgressChanged, where the move is
                                 ' created, and the percentage 1 carries no meaning.
                                 Me.m_bgw.ReportProgress(1, New cFileMove(sFile, cMultipointFileX.ValidateMultipleFilePath(Me.m_sDstPathes, sFileRelPath & "\*")))
@@ -98,7 +98,7 @@ Public Class cMoveMulFileAsync
 ' After an error, execution resumes at the statement following the one that failed, so the walk
 ' continues. A folder tree that could not be read (the list is still Nothing) is kept for ErrText.
 ErrExit:
-        If oFilesList Is Nothing Then Me.m_sErr &= x & ": " & Information.Err.Description & " "
+        If oFilesList Is Nothing Then Me.m_sErr &= sSrcRoot & ": " & Err.Description & " "
 
         Resume Next
 

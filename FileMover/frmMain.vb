@@ -16,7 +16,7 @@ Public Class frmMain
 	Private WithEvents m_oDirWatchSrc As cDirWatch
 	Private WithEvents m_oDirWatchDst As cDirWatch
 	Private WithEvents m_oMoveMulFileAsync As cMoveMulFileAsync
-	Private WithEvents m_oCreateMulDirStrucAsync As cCopyMulDirStrucAsync
+	Private WithEvents m_oCopyMulDirStrucAsync As cCopyMulDirStrucAsync
 	Private WithEvents m_oPopupMsg As frmPopupMsg
 
 	''' <summary>
@@ -318,18 +318,18 @@ Public Class frmMain
 		' minute 0 logs only in the next minute.
 		If iLastMinLogEntry <> iCrntMin Then
 			iLastMinLogEntry = iCrntMin
-			Dim lwkMemStatEx As MEMORYSTATUSEX = Nothing
+			Dim oMemStatEx As MEMORYSTATUSEX = Nothing
 			' GlobalMemoryStatusEx requires dwLength to hold the structure size before the call.
-			lwkMemStatEx.dwLength = Len(lwkMemStatEx)
-			GlobalMemoryStatusEx(lwkMemStatEx)
+			oMemStatEx.dwLength = Len(oMemStatEx)
+			GlobalMemoryStatusEx(oMemStatEx)
 			' Integer division by 1,048,576 turns bytes into whole MB, so 3,000,000 bytes gives 2.
-			Dim i64MemTotal As Int64 = lwkMemStatEx.ullTotalVirtual \ (1024 * 1024)
-			Dim i64MemFree As Int64 = lwkMemStatEx.ullAvailVirtual \ (1024 * 1024)
-			Dim i64PhysTotal As Int64 = lwkMemStatEx.ullTotalPhys \ (1024 * 1024)
-			Dim i64PhysFree As Int64 = lwkMemStatEx.ullAvailPhys \ (1024 * 1024)
-			Dim i64PageFileTotal As Int64 = lwkMemStatEx.ullTotalPageFile \ (1024 * 1024)
-			Dim i64PageFileFree As Int64 = lwkMemStatEx.ullAvailPageFile \ (1024 * 1024)
-			Dim iRamState As Integer = lwkMemStatEx.dwMemoryLoad
+			Dim i64MemTotal As Int64 = oMemStatEx.ullTotalVirtual \ (1024 * 1024)
+			Dim i64MemFree As Int64 = oMemStatEx.ullAvailVirtual \ (1024 * 1024)
+			Dim i64PhysTotal As Int64 = oMemStatEx.ullTotalPhys \ (1024 * 1024)
+			Dim i64PhysFree As Int64 = oMemStatEx.ullAvailPhys \ (1024 * 1024)
+			Dim i64PageFileTotal As Int64 = oMemStatEx.ullTotalPageFile \ (1024 * 1024)
+			Dim i64PageFileFree As Int64 = oMemStatEx.ullAvailPageFile \ (1024 * 1024)
+			Dim iRamState As Integer = oMemStatEx.dwMemoryLoad
 
 			Dim sQueueInfo As String = ""
 			If Len(GaldeLia.MpfMgr.QueueInfo) Then
@@ -365,15 +365,15 @@ Public Class frmMain
 		m_i64NextFileSync = DAT_GetCurrentSecond() + cnstSyncInterval
 	End Sub
 
-	Private Sub m_oDirWatchSrc_evFileEvent(ByVal sPathes As String, ByVal eFET As FileEventType) Handles m_oDirWatchSrc.evFileEvent
-		LogMgr.LogMsg(Me, "SrcFileEvent(" & sPathes & ") = " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
+	Private Sub m_oDirWatchSrc_evFileEvent(ByVal sPath As String, ByVal eFET As FileEventType) Handles m_oDirWatchSrc.evFileEvent
+		LogMgr.LogMsg(Me, "SrcFileEvent(" & sPath & ") = " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
 		If eFET = FileEventType.Error_BufferOverflow Then Exit Sub
 		If Len(labDst.Text) = 0 Then Exit Sub
 
 		Try
 			' Directory events are ignored here. GetAttributes throws when the file is already
 			' gone, and that event is dropped as well.
-			If (File.GetAttributes(sPathes) And FileAttributes.Directory).HasFlag(FileAttributes.Directory) Then
+			If (File.GetAttributes(sPath) And FileAttributes.Directory).HasFlag(FileAttributes.Directory) Then
 				Exit Sub
 			End If
 		Catch ex As Exception
@@ -386,17 +386,17 @@ Public Class frmMain
 		' Math.Min covers root "C:\In\" with file "C:\In\x.txt", where the folder "C:\In" is
 		' shorter than the root and the result is "".
 		For Each s As String In Split(labSrc.Text, "|")
-			If Len(s) AndAlso sPathes.StartsWith(s) Then
-				sSubPath = Path.GetDirectoryName(sPathes)
+			If Len(s) AndAlso sPath.StartsWith(s) Then
+				sSubPath = Path.GetDirectoryName(sPath)
 				sSubPath = sSubPath.Substring(Math.Min(Len(s), Len(sSubPath)))
 				AccVb_AddBackslash(sSubPath)
 				Exit For
 			End If
 		Next
 		Dim sDst As String = GaldeLia.cMultipointFileX.ValidateMultipleFilePath(labDst.Text, sSubPath & "*")
-		LogMgr.LogMsg(Me, "MoveFileAsync(" & sPathes & ", " & sDst & ") by frmMain.m_oDirWatchSrc_evFileEvent " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
+		LogMgr.LogMsg(Me, "MoveFileAsync(" & sPath & ", " & sDst & ") by frmMain.m_oDirWatchSrc_evFileEvent " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
 
-		Dim oMPA As New cMoveFileAsync(sPathes, sDst)
+		Dim oMPA As New cMoveFileAsync(sPath, sDst)
 		' The task stays listed until Timer1 sees TS_Ready.
 		lbFilesToMove.Items.Add(oMPA)
 	End Sub
@@ -410,25 +410,25 @@ Public Class frmMain
 		m_oDirWatchDst.StartAutoTest()
 	End Sub
 
-	Private Sub m_oCreateMulDirStrucAsync_evReady(ByRef sender As cCopyMulDirStrucAsync) Handles m_oCreateMulDirStrucAsync.evReady
+	Private Sub m_oCopyMulDirStrucAsync_evReady(ByRef sender As cCopyMulDirStrucAsync) Handles m_oCopyMulDirStrucAsync.evReady
 		labLastDirSync.Text = "LastDirSync: " & DAT_GetCurrentTimeInDisplayFormat() & " OK"
 		LedArray.SetLedStat(STATUSLEDS.STATUSLED_DIR_SYNC, LEDSTATUS_GREEN, False)
 		m_i64NextDirSync = DAT_GetCurrentSecond() + cnstSyncInterval
 	End Sub
 
-	Private Sub m_oDirWatchDst_evFileEvent(ByVal sPathes As String, ByVal eFET As FileEventType) Handles m_oDirWatchDst.evFileEvent
-		LogMgr.LogMsg(Me, "DstFileEvent(" & sPathes & ") = " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
+	Private Sub m_oDirWatchDst_evFileEvent(ByVal sPath As String, ByVal eFET As FileEventType) Handles m_oDirWatchDst.evFileEvent
+		LogMgr.LogMsg(Me, "DstFileEvent(" & sPath & ") = " & eFET.ToString(), cLogMgr.eLogMsgType.FlowTracking)
 		' The trailing backslash makes GetDirectoryName return the new folder itself. Example:
 		' "D:\Out\new" becomes "D:\Out\new\" and then "D:\Out\new", and with root "D:\Out" the
 		' subpath is "\new\".
-		AccVbLib.AccVb_AddBackslash(sPathes)
+		AccVbLib.AccVb_AddBackslash(sPath)
 		Try
-		If ((File.GetAttributes(sPathes) And
+		If ((File.GetAttributes(sPath) And
 		 FileAttributes.Directory).HasFlag(FileAttributes.Directory)) Then
 			Dim sSubPath As String = ""
 			For Each s As String In Split(labDst.Text, "|")
-				If sPathes.StartsWith(s) Then
-					sSubPath = Path.GetDirectoryName(sPathes)
+				If sPath.StartsWith(s) Then
+					sSubPath = Path.GetDirectoryName(sPath)
 					sSubPath = sSubPath.Substring(Len(s)) & "\"
 					If Len(sSubPath) = 0 Then Exit For
 
@@ -470,22 +470,22 @@ Public Class frmMain
 		m_i64NextDirSync = Nothing
 		labLastDirSync.Text = "DirSync: busy..."
 		LedArray.SetLedStat(STATUSLEDS.STATUSLED_DIR_SYNC, LEDSTATUS_YELLOW, False)
-		cObjectMgr.DisposeObj(m_oCreateMulDirStrucAsync)
-		m_oCreateMulDirStrucAsync = New cCopyMulDirStrucAsync(labDst.Text, labSrc.Text)
+		cObjectMgr.DisposeObj(m_oCopyMulDirStrucAsync)
+		m_oCopyMulDirStrucAsync = New cCopyMulDirStrucAsync(labDst.Text, labSrc.Text)
 	End Sub
 
 	Private Sub CreateRoutineCallFile()
-		Static iLastSec As Long = 0
+		Static i64LastTicks As Long = 0
 		Static iCrntRoutineCallIntervallSec As Integer = 0
 
 		' A changed interval writes a file at once, and the first call always writes because
-		' iLastSec starts at 0.
+		' i64LastTicks starts at 0.
 		If iCrntRoutineCallIntervallSec <> m_iRoutineCallIntervallSec OrElse
-		 Now.Ticks >= iLastSec + TimeSpan.TicksPerSecond * m_iRoutineCallIntervallSec Then
+		 Now.Ticks >= i64LastTicks + TimeSpan.TicksPerSecond * m_iRoutineCallIntervallSec Then
 			iCrntRoutineCallIntervallSec = m_iRoutineCallIntervallSec
 			AccVb_CreateRoutineCallFile(
 			 tbTargetDirForStatusMsgFiles.Text, "RoutineCall von " & Text, m_iRoutineCallIntervallSec)
-			iLastSec = Now.Ticks
+			i64LastTicks = Now.Ticks
 		End If
 	End Sub
 

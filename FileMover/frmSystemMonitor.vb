@@ -40,7 +40,7 @@ Public Class frmSystemMonitor
         Me.m_i64FilesDeleted += i64Files
     End Sub
 
-    Private Sub frmRessourceMonitor_Load(sender As Object, e As System.EventArgs) Handles Me.Load
+    Private Sub frmSystemMonitor_Load(sender As Object, e As System.EventArgs) Handles Me.Load
         ' Refreshes the display once per second.
         TimerMgr.Subscribe(Me, frmTimerMgr.TIMER_TYPE.TT_EVERY_SECOND)
     End Sub
@@ -50,7 +50,7 @@ Public Class frmSystemMonitor
     ''' 109%. Memory is shown in whole megabytes by integer division, e.g. 5,000,000 bytes show 4
     ''' MB. False means no collection is forced before measuring.
     ''' </summary>
-    Private Sub frmRessourceMonitor_evTimer(eTimerType As AccVbLib.frmTimerMgr.TIMER_TYPE, dblTimerValue As Double) Handles MyBase.evTimer
+    Private Sub frmSystemMonitor_evTimer(eTimerType As AccVbLib.frmTimerMgr.TIMER_TYPE, dblTimerValue As Double) Handles MyBase.evTimer
         'Show the Reactivity level of the system
         Me.rtb.Text = "Elapsed operating time: " & DAT_GetElapsedOperatingTime() & " hh:mm" & vbNewLine &
                       "Reactivity level: " & Int(TimerMgr.TriggerPerSecond * 100 / 64) & "%" & vbNewLine &

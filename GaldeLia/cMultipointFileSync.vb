@@ -135,7 +135,7 @@ Public Class cMultipointFileSync
                 m_bBusy = True
                 m_i64CmdId += 1
                 Dim dHmem As IntPtr
-                Dim i32DatenSize As Long
+                Dim i64DataSize As Long
                 Dim dPtr As IntPtr
                 sCmd = "cmd=rea;fil=" & sFileName & ";uda=" & CStr(m_i64CmdId) & "*"
                 m_i32TaskCtr = AccVb_SeparatedStringsCnt(sFileName)
@@ -166,16 +166,16 @@ Public Class cMultipointFileSync
                         sHmem = AccVb_GetParam(m_sEventDescription, "dhm", ";", "=")
                         If Len(sHmem) Then
                             dHmem = AccVb_String2Int64(sHmem)
-                            i32DatenSize = AccVb_String2Int32(AccVb_GetParam(m_sEventDescription, "dsz", ";", "="))
+                            i64DataSize = AccVb_String2Int32(AccVb_GetParam(m_sEventDescription, "dsz", ";", "="))
                             ' The reply hands over a global memory handle (dhm) and a data size
                             ' (dsz). This method unlocks and frees the handle itself, even when
                             ' locking fails.
                             dPtr = Win32.GlobalLock(dHmem)
                             If dPtr <> IntPtr.Zero Then
-                                ' Preallocates a string of i32DatenSize NUL characters as the copy
+                                ' Preallocates a string of i64DataSize NUL characters as the copy
                                 ' target.
-                                sData = New String(CChar(ChrW(0)), CInt(i32DatenSize))
-                                Win32.CopyMemoryIntoString(sData, dPtr, i32DatenSize)
+                                sData = New String(ChrW(0), CInt(i64DataSize))
+                                Win32.CopyMemoryIntoString(sData, dPtr, i64DataSize)
                                 Load = SMA_RETURNCODE.SMA_OK
                             Else
                                 Load = SMA_RETURNCODE.SMA_NOVALIDPOINTER

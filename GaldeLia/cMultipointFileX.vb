@@ -374,33 +374,33 @@ Public Class cMultipointFileX
                     If errorNo = 0 Then
                         Dim sFileName As String = AccVb_GetParam(sDescription, "fil", ";", "=")
                         Dim UsrData As String = AccVb_GetParam(sDescription, "uda", ";", "=")
-                        Dim hex_dhm_s As String = AccVb_GetParam(sDescription, "dhm", ";", "=")
+                        Dim sDhm As String = AccVb_GetParam(sDescription, "dhm", ";", "=")
                         Dim dsz_s As String = AccVb_GetParam(sDescription, "dsz", ";", "=")
                         Dim str_lwt As String = AccVb_GetParam(sDescription, "lwt", ";", "=")
                         ' lwt is a FILETIME tick count read as UTC. When it is missing, Nothing
                         ' gives Date.MinValue.
                         Dim lastWriteTime As Date = If(Len(str_lwt), DateTime.FromFileTimeUtc(AccVb_String2Int64(str_lwt)), Nothing)
 
-                        If Len(hex_dhm_s) = 0 Then
+                        If Len(sDhm) = 0 Then
                             ' Without dhm no memory has to be freed, so this branch skips the
                             ' unlock and free.
                             RaiseEvent evMpfaRead(Nothing, sFileName, lastWriteTime, eMpfErrors.MPFE_MissingParamDhm, "missing parameter 'dhm' in multipoint file event description '" & sDescription & "'", UsrData)
                         Else
                             ' dhm carries a global memory handle as a number. GlobalLock turns it
                             ' into a pointer that stays valid until the GlobalUnlock below.
-                            Dim hex_dhm As IntPtr = AccVb_String2Int64(hex_dhm_s)
+                            Dim hDhm As IntPtr = AccVb_String2Int64(sDhm)
                             Dim iLen As Int64 = AccVb_String2Int64(dsz_s)
 
                             If iLen = 0 Then
                                 ' A zero length yields an empty array rather than Nothing, so
                                 ' subscribers can tell an empty file from a failed read.
-                                Dim aby() As Byte = New Byte((-1)) {}
+                                Dim aby(-1) As Byte
                                 RaiseEvent evMpfaRead(aby, sFileName, lastWriteTime, 0, Nothing, UsrData)
                             ElseIf iLen < 0 Then
                                 RaiseEvent evMpfaRead(Nothing, sFileName, lastWriteTime, eMpfErrors.MPFE_DataLenIsNegative, "data len is negative in multipoint file event description '" & sDescription & "'", UsrData)
                             Else
                                 Dim iptr As IntPtr
-                                iptr = GlobalLock(hex_dhm)
+                                iptr = GlobalLock(hDhm)
 
                                 If iptr = IntPtr.Zero Then
                                     RaiseEvent evMpfaRead(Nothing, sFileName, lastWriteTime, eMpfErrors.MPFE_NoValidMemPtr, "no valid memptr in multipoint file event description '" & sDescription & "'", UsrData)
@@ -418,8 +418,8 @@ Public Class cMultipointFileX
                             ' This handler owns the dhm memory. It is unlocked and freed on every
                             ' path past the dhm check, including zero length, negative length and
                             ' a failed lock, so each handle is released exactly once.
-                            GlobalUnlock(hex_dhm)
-                            GlobalFree(hex_dhm)
+                            GlobalUnlock(hDhm)
+                            GlobalFree(hDhm)
                         End If
                     ElseIf errorNo = 995 Then
                         ' we get this error if the previous writing hasn't been completed yet

@@ -188,31 +188,31 @@ Public Class frmDynDir
         ' to the configuration file for later runs.
         If Not bFound Then
             Try
-                Dim Tmp_out As StreamWriter = Nothing
+                Dim swPathCfg As StreamWriter = Nothing
                 ' Create a textfile in the installation directory if pathes.cfg doesn't exist.
                 If Not File.Exists(m_sPathCfgFilePath) Then
                     ' A newly created file keeps the same writer open for the entry. The header
                     ' has no line break, so the entry is prefixed with vbCrLf to start on its own
                     ' line.
-                    Tmp_out = File.CreateText(m_sPathCfgFilePath)
+                    swPathCfg = File.CreateText(m_sPathCfgFilePath)
                     Dim sText As String = "This file defines the directory pathes, where '" _
                                      & AccVb_AppFamily & "' loads and stores its data:"
-                    Tmp_out.Write(sText)
+                    swPathCfg.Write(sText)
                     LogMgr.LogMsg(Me, "Dynamic Directory Management (DDM): Create missing path configuration file '" _
                                      & m_sPathCfgFilePath & "'", LOG_MSG_LEVEL.ALWAYS)
                 End If
                 ' Reopen pathes.cfg file for appending a new pathid with its default path.
-                If Tmp_out Is Nothing Then Tmp_out = File.AppendText(m_sPathCfgFilePath)
-                If Not Tmp_out Is Nothing Then
+                If swPathCfg Is Nothing Then swPathCfg = File.AppendText(m_sPathCfgFilePath)
+                If Not swPathCfg Is Nothing Then
                     ' The key is written in lower case. Lookup ignores case, so this entry matches
                     ' on the next start.
                     Dim sText As String = sPathId.ToLower & "=" & sPathDirDefault
-                    Tmp_out.Write(vbCrLf & sText)
+                    swPathCfg.Write(vbCrLf & sText)
                     LogMgr.LogMsg(Me, "Dynamic Directory Management (DDM): Add missing " &
                                   "path configuration entry in '" & m_sPathCfgFilePath & "': " & sText,
                                   LOG_MSG_LEVEL.ALWAYS)
-                    Tmp_out.Close()
-                    Tmp_out.Dispose()
+                    swPathCfg.Close()
+                    swPathCfg.Dispose()
                 End If
             Catch ex As Exception
                 ' A write failure is only reported. Path processing continues with the default
