@@ -4,9 +4,9 @@
 Public Class ActiveFileTests
 
     <Fact>
-    Public Sub G1_ContentIsKeptInSeveralFilesAndFollowsOutsideChanges()
+    Public Sub ContentIsKeptInSeveralFilesAndFollowsOutsideChanges()
         Ui.Run(Sub()
-                   Dim sDir As String = NewDir("G1")
+                   Dim sDir As String = NewDir("ActiveFile")
                    Dim sA As String = Path.Combine(sDir, "a.txt"), sB As String = Path.Combine(sDir, "copy", "b.txt")
                    Dim o As New cActiveFileString(sA & "|" & sB, bSyncFiles:=True)
                    Dim iChanged As Integer = 0
@@ -27,9 +27,9 @@ Public Class ActiveFileTests
     End Sub
 
     <Fact>
-    Public Sub G1_TemplateResetDeleteAndEmptyContent()
+    Public Sub TemplateResetDeleteAndEmptyContent()
         Ui.Run(Sub()
-                   Dim sDir As String = NewDir("G1t")
+                   Dim sDir As String = NewDir("Template")
                    Dim sTemplate As String = Path.Combine(sDir, "template.txt")
                    File.WriteAllText(sTemplate, "from template")
                    Dim sFile As String = Path.Combine(sDir, "f.txt")
@@ -62,9 +62,9 @@ Public Class ActiveFileTests
     End Sub
 
     <Fact>
-    Public Sub G1_EncryptedFilesHoldNoPlainTextAndReadBackWithTheKey()
+    Public Sub EncryptedFilesHoldNoPlainTextAndReadBackWithTheKey()
         Ui.Run(Sub()
-                   Dim sFile As String = Path.Combine(NewDir("G1e"), "secret.txt")
+                   Dim sFile As String = Path.Combine(NewDir("Encrypted"), "secret.txt")
                    Dim o As New cActiveFileString(sFile, sKey:="the key")
                    Assert.True(WaitFor(Function() o.IsFileContentValid))
                    o.FileContent = "very secret text"
@@ -85,17 +85,17 @@ Public Class ActiveFileTests
     End Sub
 
     <Fact>
-    Public Sub G1_PendingWritesAreSavedBeforeTheProgramEnds()
-        Dim sFile As String = Path.Combine(NewDir("G1end"), "last.txt")
+    Public Sub PendingWritesAreSavedBeforeTheProgramEnds()
+        Dim sFile As String = Path.Combine(NewDir("ProgramEnd"), "last.txt")
         Dim sOut As String = Program.RunSelf("activefile", sFile, "last words")
         Assert.Contains("file manager shown", sOut)
         Assert.Equal("last words", File.ReadAllText(sFile))
     End Sub
 
     <Fact>
-    Public Sub G2_TwoInstancesShareTheirParametersThroughOneFile()
+    Public Sub TwoInstancesShareTheirParametersThroughOneFile()
         Ui.Run(Sub()
-                   Dim sFile As String = Path.Combine(NewDir("G2"), "params.txt")
+                   Dim sFile As String = Path.Combine(NewDir("SharedParams"), "params.txt")
                    Dim o1 As New cSharedParamFile(sFile), o2 As New cSharedParamFile(sFile)
                    Dim lsChanged As New List(Of String)
                    Dim iParamsChanged As Integer = 0
@@ -115,9 +115,9 @@ Public Class ActiveFileTests
     End Sub
 
     <Fact>
-    Public Sub G2_ChangesBeforeTheFirstReadAndAtDisposeAreSaved()
+    Public Sub ChangesBeforeTheFirstReadAndAtDisposeAreSaved()
         Ui.Run(Sub()
-                   Dim sFile As String = Path.Combine(NewDir("G2d"), "params.txt")
+                   Dim sFile As String = Path.Combine(NewDir("SharedParamsAtDispose"), "params.txt")
                    File.WriteAllText(sFile, "old=0")
                    Dim o As New cSharedParamFile(sFile)
                    Assert.True(o.ChangeParam("early", "1"))

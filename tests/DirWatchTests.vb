@@ -4,7 +4,7 @@
 Public Class DirWatchTests
 
     <Fact>
-    Public Sub G8_RowsShowTheSpaceWarnOnceKeepThresholdsAndHintAtTheirPath()
+    Public Sub RowsShowTheSpaceWarnOnceKeepThresholdsAndHintAtTheirPath()
         Ui.Run(Sub()
                    DynDirHost.Register()
                    Dim sThresholds As String = Path.Combine(Path.GetDirectoryName(DynDirHost.CfgFile), "DirWatch.txt")
@@ -36,7 +36,7 @@ Public Class DirWatchTests
                        Assert.True(WaitFor(Function() Row(1, "pb").BackColor = Color.Yellow, 35))
                        Assert.True(WaitFor(Function() lsMsgs.Count = 5, 3))
                        Assert.Contains(lsMsgs, Function(s) s.Contains("besteht nicht mehr"))
-                       ' After a language change (G10) the rows show the new language's texts.
+                       ' After a language change the rows show the new language's texts.
                        Dim oRow As Object = Row(0, "tbPath").Parent
                        Dim oTip As ToolTip = oRow.ToolTip1
                        File.WriteAllText(sLangFile, "Version=2.0.5.6" & vbCrLf & "65=Pfadtext" & vbCrLf)
@@ -59,7 +59,7 @@ Public Class DirWatchTests
     End Sub
 
     <Fact>
-    Public Sub G9_MpfMgrSaysItIsNotActivated()
+    Public Sub MpfMgrSaysItIsNotActivated()
         Ui.Run(Sub()
                    MpfMgr.Show()
                    Assert.Equal("MpfMgr is not activated", MpfMgr.Controls.Find("rtb", True)(0).Text)

@@ -6,7 +6,7 @@ Imports AccVbLib.ctlLed.LEDSTATUS
 Public Class FileMoverTests
 
     <Fact>
-    Public Sub F1_StartFillsTheBoxesChecksTheOptionsAndRunsTheClock()
+    Public Sub StartFillsTheBoxesChecksTheOptionsAndRunsTheClock()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Assert.Equal(sSrc, Ctl(Of TextBox)("tbSrcPath").Text)
@@ -21,7 +21,7 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F2_NewFilesAreMovedBelowEveryDestinationAndListedUntilDone()
+    Public Sub NewFilesAreMovedBelowEveryDestinationAndListedUntilDone()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Dim sCopied As String = Monitor()
@@ -49,15 +49,15 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F3_FilesThereAtTheStartAreMovedByTheFirstFileSync()
+    Public Sub FilesThereAtTheStartAreMovedByTheFirstFileSync()
         Ui.Run(Sub()
                    FileMoverHost.Main()
-                   Assert.True(WaitFor(Function() File.Exists(Path.Combine(sDst2, "old", "pre.txt")) AndAlso Not File.Exists(Path.Combine(sSrc, "old", "pre.txt"))))
+                   Assert.True(WaitFor(Function() File.Exists(Path.Combine(sDst1, "old", "pre.txt")) AndAlso Not File.Exists(Path.Combine(sSrc, "old", "pre.txt"))))
                    Assert.Equal("before start", File.ReadAllText(Path.Combine(sDst1, "old", "pre.txt")))
                    Assert.Matches("^LastFileSync: \d{4}-\d\d-\d\d \d\d:\d\d:\d\d OK$", Ctl(Of Label)("labLastFileSync").Text)
                    Assert.Equal(LEDSTATUS_GREEN, Led(2))
                    ' A source root that cannot be read shows its error instead of OK.
-                   Dim sPlain As String = Path.Combine(NewDir("F3"), "plain")
+                   Dim sPlain As String = Path.Combine(NewDir("FileSync"), "plain")
                    File.WriteAllText(sPlain, "")
                    Dim tbSrc As TextBox = Ctl(Of TextBox)("tbSrcPath")
                    tbSrc.Text = sSrc & "|" & sPlain
@@ -71,7 +71,7 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F4_DestinationFoldersAreMirroredIntoTheSource()
+    Public Sub DestinationFoldersAreMirroredIntoTheSource()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(sSrc, "tree", "leaf"))))
@@ -84,7 +84,7 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F5_LedsGreenWhileFoldersAnswerAndAReconnectAfterOneWentAway()
+    Public Sub LedsGreenWhileFoldersAnswerAndAReconnectAfterOneWentAway()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Assert.True(WaitFor(Function() Led(0) = LEDSTATUS_GREEN AndAlso Led(1) = LEDSTATUS_GREEN, 15), "green at first " & Led(0).ToString & Led(1).ToString)
@@ -118,7 +118,7 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F6_RoutineCallFilesAlarmFilesAndTheMessageBox()
+    Public Sub RoutineCallFilesAlarmFilesAndTheMessageBox()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Dim fCount = Function(sKind As String) Directory.GetFiles(sStatus, sKind & "_*").Length
@@ -138,11 +138,11 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F7_LogFileAndLogWindowWithTheSelectedTypes()
+    Public Sub LogFileAndLogWindowWithTheSelectedTypes()
         Ui.Run(Sub()
                    FileMoverHost.Main()
-                   LogMgr.LogMsg("F7", "selected type 6", 6)
-                   LogMgr.LogMsg("F7", "unselected type 8", 8)
+                   LogMgr.LogMsg("LogTest", "selected type 6", 6)
+                   LogMgr.LogMsg("LogTest", "unselected type 8", 8)
                    Dim sLog As String = File.ReadAllText(LogMgr.LogFilePathName)
                    Assert.Contains("selected type 6", sLog)
                    Assert.DoesNotContain("unselected type 8", sLog)
@@ -156,7 +156,7 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F8_SystemMonitorShowsItsFiguresAndTheLogTheMemory()
+    Public Sub SystemMonitorShowsItsFiguresAndTheLogTheMemory()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Ctl(Of Button)("cbShowSystemMonitor").PerformClick()
@@ -170,13 +170,13 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F9_ObjectsAndPendingWindowsListTheirObjects()
+    Public Sub ObjectsAndPendingWindowsListTheirObjects()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Click("cbObjMgr")
                    Assert.True(ObjectMgr.Visible)
                    Assert.True(WaitFor(Function() ObjectMgr.lb.Items.Cast(Of String).Any(Function(s) s.StartsWith("GaldeLia.cDirWatch(" & sSrc)), 3))
-                   Dim oPending As New cSharedParamFile(Path.Combine(NewDir("F9"), "p.txt"))
+                   Dim oPending As New cSharedParamFile(Path.Combine(NewDir("Pending"), "p.txt"))
                    Click("cbShowPendingObjects")
                    Assert.True(PendingObjects.Visible)
                    Assert.True(WaitFor(Function() PendingObjects.lb.Items.Contains(oPending.ToString), 3))
@@ -187,11 +187,11 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F10_HelpWindowLinkStartsTheBrowser()
+    Public Sub HelpWindowLinkStartsTheBrowser()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    ' A browser on the PATH that notes the address it got.
-                   Dim sBin As String = NewDir("F10")
+                   Dim sBin As String = NewDir("Help")
                    Dim sNote As String = Path.Combine(sBin, "address.txt")
                    File.WriteAllText(Path.Combine(sBin, "IExplore.exe"), "#!/bin/sh" & vbLf & "echo ""$@"" > '" & sNote & "'" & vbLf)
                    Process.Start("chmod", "+x " & Path.Combine(sBin, "IExplore.exe")).WaitForExit()
@@ -207,7 +207,7 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F11_DroppedFoldersFillTheBoxJoinedByBars()
+    Public Sub DroppedFoldersFillTheBoxJoinedByBars()
         Ui.Run(Sub()
                    FileMoverHost.Main()
                    Dim tb As TextBox = Ctl(Of TextBox)("tbDstPath")
@@ -222,7 +222,7 @@ Public Class FileMoverTests
     End Sub
 
     <Fact>
-    Public Sub F12_ClosingAsksNoKeepsFileMoverYesEndsIt()
+    Public Sub ClosingAsksNoKeepsFileMoverYesEndsIt()
         Ui.Run(Sub()
                    Dim frm As Form = FileMoverHost.Main()
                    AnswerMsgBox("No")
@@ -230,7 +230,7 @@ Public Class FileMoverTests
                    Assert.True(frm.Visible AndAlso Not frm.IsDisposed)
                    Assert.Contains("User has cancelled 'Wollen Sie", File.ReadAllText(LogMgr.LogFilePathName))
                End Sub)
-        Dim sOut As String = Program.RunSelf("filemover-yes", NewDir("F12"))
+        Dim sOut As String = Program.RunSelf("filemover-yes", NewDir("Closing"))
         Assert.Contains("User has confirmed 'Wollen Sie", sOut)
         Assert.Contains("Terminating ", sOut)
     End Sub

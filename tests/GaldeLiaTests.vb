@@ -4,9 +4,9 @@
 Public Class GaldeLiaTests
 
     <Fact>
-    Public Sub G6_WatcherIsMadeForAnExistingOrNewFolderElseTheErrorComes()
+    Public Sub WatcherIsMadeForAnExistingOrNewFolderElseTheErrorComes()
         Ui.Run(Sub()
-                   Dim sDir As String = NewDir("G6")
+                   Dim sDir As String = NewDir("Watcher")
                    Dim sNew As String = Path.Combine(sDir, "made", "on the way")
                    Dim dicReady As New Dictionary(Of String, Object)
                    For Each sPath As String In {sDir, sNew, ""}
@@ -26,10 +26,10 @@ Public Class GaldeLiaTests
     End Sub
 
     <Fact>
-    Public Sub G6_EmptyFilterGivesItsError()
+    Public Sub EmptyFilterGivesItsError()
         Ui.Run(Sub()
                    Dim sErr As String = Nothing
-                   Dim o As New cCreateFileWatcherAsync(NewDir("G6f"), "", NotifyFilters.FileName)
+                   Dim o As New cCreateFileWatcherAsync(NewDir("WatcherFilter"), "", NotifyFilters.FileName)
                    AddHandler o.evReady, Sub(sender, fsw, s) sErr = s
                    Assert.True(WaitFor(Function() sErr IsNot Nothing))
                    Assert.Contains("No valid filter", sErr)
@@ -37,7 +37,7 @@ Public Class GaldeLiaTests
     End Sub
 
     <Fact>
-    Public Sub G7_SetPathCreatesTheConfigurationAndFoldersAndAnotherRunReadsThemBack()
+    Public Sub SetPathCreatesTheConfigurationAndFoldersAndAnotherRunReadsThemBack()
         Ui.Run(Sub()
                    DynDirHost.Register()
                    Dim sCfg As String = File.ReadAllText(DynDirHost.CfgFile)
@@ -54,7 +54,7 @@ Public Class GaldeLiaTests
                    DynDir.SetMultiFileAccess(2)
                    ' A second run of the program takes the entries from the file, not its defaults:
                    ' the line for this machine and user, with a description, on the program's drive.
-                   Dim sChanged As String = NewDir("G7")
+                   Dim sChanged As String = NewDir("DynDir")
                    File.WriteAllText(DynDirHost.CfgFile, sCfg.Replace("g7one=dyn\one", "[elsewhere.nobody]g7one=dyn\other" & vbCrLf &
                                      "[" & Environment.MachineName & "." & Environment.UserName & "]g7one:First path=:\" & sChanged.Substring(1)))
                    Dim sOut As String = Program.RunSelf("dyndir")
@@ -64,7 +64,7 @@ Public Class GaldeLiaTests
     End Sub
 
     <Fact>
-    Public Sub G10_LanguageFileTextsWithValuesElseTheDefaults()
+    Public Sub LanguageFileTextsWithValuesElseTheDefaults()
         Ui.Run(Sub()
                    Dim sLangFile As String = AccVbLib.AccVbLib.AccVb_BasePathLanguageFiles & "GaldeLia.xx-XX.lang"
                    File.WriteAllText(sLangFile, "Version=2.0.5.6" & vbCrLf & "54=Fehlernummer %0 (%1)\n!" & vbCrLf)
@@ -74,7 +74,7 @@ Public Class GaldeLiaTests
                    Try
                        AccVbLib.AccVbLib.AccVb_LanguageSpecifier = "xx-XX"
                        ' A folder where the file should be cannot be read: its error is a message.
-                       Dim sDir As String = NewDir("G10")
+                       Dim sDir As String = NewDir("Language")
                        Dim o As New cSharedParamFile(sDir)
                        Assert.True(WaitFor(Function() sMsg.StartsWith("Fehlernummer ")))
                        Assert.Matches("^Fehlernummer \d+ \(.+\)" & vbLf & "!$", sMsg)

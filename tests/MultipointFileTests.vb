@@ -34,9 +34,9 @@ Public Class MultipointFileTests
     End Class
 
     <Fact>
-    Public Sub G3_WriteReadCopyDirDeleteAndDiskFreeSpaceOnSeveralPaths()
+    Public Sub WriteReadCopyDirDeleteAndDiskFreeSpaceOnSeveralPaths()
         Ui.Run(Sub()
-                   Dim sDir As String = NewDir("G3")
+                   Dim sDir As String = NewDir("Multipoint")
                    Dim sA As String = Path.Combine(sDir, "a.txt"), sB As String = Path.Combine(sDir, "b.txt")
                    Dim o As New cReplies
                    Assert.True(o.Mpf.WriteFile(sA & "|" & sB, Text.Encoding.ASCII.GetBytes("abc"), "u"))
@@ -61,9 +61,9 @@ Public Class MultipointFileTests
     End Sub
 
     <Fact>
-    Public Sub G3_MissingFilesQuotesAndRefusedCommandsGiveTheirErrors()
+    Public Sub MissingFilesQuotesAndRefusedCommandsGiveTheirErrors()
         Ui.Run(Sub()
-                   Dim sDir As String = NewDir("G3e")
+                   Dim sDir As String = NewDir("MultipointErrors")
                    Dim o As New cReplies
                    o.Mpf.ReadFile(Path.Combine(sDir, "missing.txt"))
                    o.Mpf.DeleteFile(Path.Combine(sDir, "missing.txt"))
@@ -78,7 +78,7 @@ Public Class MultipointFileTests
     End Sub
 
     <Fact>
-    Public Sub G3_InitShowsTheRegistrationMessageAndShutdownEndsQuietly()
+    Public Sub InitShowsTheRegistrationMessageAndShutdownEndsQuietly()
         Ui.Run(Sub()
                    Dim eLevel As AccVbLib.AccVbLib.MSGLEVEL = -1
                    Dim h As AccVbLib.AccVbLib.evMsgEventHandler = Sub(sender As Object, ByRef e As AccVbLib.AccVbLib.MsgEventArgs) eLevel = e.eMsgLevel
@@ -97,9 +97,9 @@ Public Class MultipointFileTests
 
 #Disable Warning BC40000
     <Fact>
-    Public Sub G4_StoreLoadDeleteWithTheirReturnCodes()
+    Public Sub StoreLoadDeleteWithTheirReturnCodes()
         Ui.Run(Sub()
-                   Dim sFile As String = Path.Combine(NewDir("G4"), "s.txt")
+                   Dim sFile As String = Path.Combine(NewDir("MultipointSync"), "s.txt")
                    Dim o As New cMultipointFileSync
                    Assert.Equal(cMultipointFileSync.SMA_RETURNCODE.SMA_OK, o.Store(Text.Encoding.ASCII.GetBytes("stored"), sFile))
                    Dim sData As String = Nothing
